@@ -304,6 +304,7 @@ Friend Class MainWindow
         Dim portStr As String = portCombo.Text
 
         connTypeCombo.Items.Clear()
+        If (connFlags And ConnType.NONE) Then connTypeCombo.Items.Add(Transports.GetConnTypeString(ConnType.NONE))
         If (connFlags And ConnType.BCSP) Then connTypeCombo.Items.Add(Transports.GetConnTypeString(ConnType.BCSP))
         If (connFlags And ConnType.H4) Then connTypeCombo.Items.Add(Transports.GetConnTypeString(ConnType.H4))
         If (connFlags And ConnType.USB) Then connTypeCombo.Items.Add(Transports.GetConnTypeString(ConnType.USB))

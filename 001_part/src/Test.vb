@@ -312,6 +312,8 @@ Friend MustInherit Class Test
     Public Enum ConnTarget As Integer
         MASTER = 0
         SLAVE = 1
+        DONGLE = 2
+        CONN_J3 = 3
     End Enum
 
     Public Structure TestPlan

@@ -110,6 +110,7 @@ Class Test_TestFlash
                     "This tests the SQIF flash writing function of the TestFlash library in non-blocking mode." & vbCrLf & _
                     "Requires a Gordon (or other chip) with SQIF Flash. Execute TestFlashEraseSqifFlash before this test if confirming afterwards." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
+        AddTestPlan("TestFlashGangErase", AddressOf TestFlashGangErase, 16, 1, "This tests the flash erase function of the TestFlash library over a gang programmer.")
         AddTestPlan("TestFlashGangBlock", AddressOf TestFlashGangBlock, 16, 1, _
                     "This tests flash programming over a multi-spi connection in blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _

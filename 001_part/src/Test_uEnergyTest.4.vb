@@ -221,7 +221,7 @@ Partial Friend Class Test_uEnergyTest
         ''''''''''''''''''''''''''''''''''''''''''''''''''
         'For SPI-Flash, invoke function to set SFLASH PIOs
         ''''''''''''''''''''''''''''''''''''''''''''''''''
-        If nvmType = uEnergyTest.TUNER_NVM_TYPE_SFLASH AndAlso mUseAltSpifPios Then
+        If Result = PASS AndAlso nvmType = uEnergyTest.TUNER_NVM_TYPE_SFLASH AndAlso mUseAltSpifPios Then
             ' Runs only for SPI-Flash and only when mUseAltSpifPios is set, as
             ' TestPlan_NvmSpiFlashAltPios does.
             Result = RunTest(GetTick, devHandle, uEnergyTest.uetNvmSetSFlashPios(devHandle, 11, 9, 0), uEnergyTest.UET_SUCCESS, "uetNvmSetSFlashPios")

@@ -1,0 +1,5 @@
+#!/usr/bin/env bash
+# Makes read-only the test files that must be so (git keeps no write bit).
+set -e
+cd "$(dirname "$0")"
+chmod a-w 001_part/devHost/ProdTest/TrueTestTester/TestFiles/HidDfu/readonly.dfu
