@@ -3,3 +3,4 @@
 set -e
 cd "$(dirname "$0")"
 chmod a-w 001_part/devHost/ProdTest/TrueTestTester/TestFiles/HidDfu/readonly.dfu
+chmod a-w 001_part/devHost/ProdTest/TrueTestTester/TestFiles/read1.xuv 001_part/devHost/ProdTest/TrueTestTester/TestFiles/read1.img

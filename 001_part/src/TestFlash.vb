@@ -1,8 +1,10 @@
+Imports System.Runtime.InteropServices
 Imports System.Text
 
 ''' <summary>
 ''' Declarations of the TestFlash library (flash programming over SPI, singly, per device,
-''' on a gang programmer, and persistent store access)
+''' on a gang programmer, and persistent store access). An unlock key may be Nothing, so it is
+''' marshalled as a plain string: Mono's default for a Declare string cannot pass Nothing.
 ''' </summary>
 Module TestFlash
 
@@ -11,9 +13,9 @@ Module TestFlash
     Declare Function flGetVersion Lib "TestFlash.dll" (ByVal version As StringBuilder) As Integer
     Declare Function flGetAvailableSpiPorts Lib "TestFlash.dll" (ByRef maxLen As UShort, ByVal ports As StringBuilder, ByVal trans As StringBuilder, ByRef count As UShort) As Integer
     Declare Function flInit Lib "TestFlash.dll" (ByVal port As Integer, ByVal xtal As Integer, ByVal delay As Integer, ByVal spiType As Integer) As Integer
-    Declare Function flInitSpiUnlock Lib "TestFlash.dll" (ByVal port As Integer, ByVal xtal As Integer, ByVal delay As Integer, ByVal spiType As Integer, ByVal key As String) As Integer
+    Declare Function flInitSpiUnlock Lib "TestFlash.dll" (ByVal port As Integer, ByVal xtal As Integer, ByVal delay As Integer, ByVal spiType As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal key As String) As Integer
     Declare Function flInitTrans Lib "TestFlash.dll" (ByVal trans As String, ByVal xtal As Integer, ByVal delay As Integer) As Integer
-    Declare Function flInitSpiUnlockTrans Lib "TestFlash.dll" (ByVal trans As String, ByVal xtal As Integer, ByVal delay As Integer, ByVal key As String) As Integer
+    Declare Function flInitSpiUnlockTrans Lib "TestFlash.dll" (ByVal trans As String, ByVal xtal As Integer, ByVal delay As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal key As String) As Integer
     Declare Function flClose Lib "TestFlash.dll" () As Integer
     Declare Function flStopProcessor Lib "TestFlash.dll" () As Integer
     Declare Function flResetAndStart Lib "TestFlash.dll" () As Integer
@@ -35,9 +37,9 @@ Module TestFlash
     Declare Function flGangProgramSpawn Lib "TestFlash.dll" (ByVal mask As UShort, ByVal a As Integer, ByVal b As Integer, ByVal c As Integer) As Integer
 
     Declare Function flmOpen Lib "TestFlash.dll" (ByVal mask As UInteger, ByVal xtal As Integer, ByVal spiType As Integer) As Integer
-    Declare Function flmOpenSpiUnlock Lib "TestFlash.dll" (ByVal mask As UInteger, ByVal xtal As Integer, ByVal spiType As Integer, ByVal key As String) As Integer
+    Declare Function flmOpenSpiUnlock Lib "TestFlash.dll" (ByVal mask As UInteger, ByVal xtal As Integer, ByVal spiType As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal key As String) As Integer
     Declare Function flmOpenTrans Lib "TestFlash.dll" (ByVal mask As UInteger, ByVal trans As String, ByVal xtal As Integer) As Integer
-    Declare Function flmOpenSpiUnlockTrans Lib "TestFlash.dll" (ByVal mask As UInteger, ByVal trans As String, ByVal xtal As Integer, ByVal key As String) As Integer
+    Declare Function flmOpenSpiUnlockTrans Lib "TestFlash.dll" (ByVal mask As UInteger, ByVal trans As String, ByVal xtal As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal key As String) As Integer
     Declare Function flmClose Lib "TestFlash.dll" (ByVal mask As UInteger) As Integer
     Declare Function flmStopProcessor Lib "TestFlash.dll" (ByVal mask As UInteger) As Integer
     Declare Function flmResetAndStart Lib "TestFlash.dll" (ByVal mask As UInteger) As Integer

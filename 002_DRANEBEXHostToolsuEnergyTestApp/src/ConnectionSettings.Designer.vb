@@ -98,7 +98,6 @@ Partial Class ConnectionSettings
         '
         'BtnOk
         '
-        Me.BtnOk.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.BtnOk.Location = New System.Drawing.Point(176, 404)
         Me.BtnOk.Name = "BtnOk"
         Me.BtnOk.Size = New System.Drawing.Size(95, 24)

@@ -314,12 +314,14 @@ Public Class ConnectionSettings : Inherits Form : Implements ITransport
 
     Private Sub BtnOk_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnOk.Click
         If Not ValidateControls() Then
-            ' Cancels the OK result that BtnOk.DialogResult would otherwise apply, so the dialog
-            ' stays open.
+            ' The dialog stays open.
             Me.DialogResult = Windows.Forms.DialogResult.None
         Else
             ' Settings are saved only on a valid OK. Cancel leaves the registry unchanged.
             UpdateRegistry()
+            ' Set here rather than as BtnOk.DialogResult: Mono closes the dialog as soon as the
+            ' button sets it, before this handler can cancel.
+            Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
     End Sub
 

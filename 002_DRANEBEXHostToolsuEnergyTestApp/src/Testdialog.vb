@@ -8,7 +8,7 @@ Imports UeOtauImgClr
 Public Class Testdialog
 
 	Private Declare Function GetSystemMenu Lib "user32" (ByVal hwnd As Integer, ByVal bRevert As Boolean) As Integer
-	Private Declare Function AppendMenu Lib "user32" Alias "AppendMenuA" (ByVal hMenu As Integer, ByVal wFlags As Integer, ByVal wIDNewItem As Integer, ByVal lpNewItem As String) As Integer
+	Private Declare Function AppendMenu Lib "user32" Alias "AppendMenuA" (ByVal hMenu As Integer, ByVal wFlags As Integer, ByVal wIDNewItem As Integer, <MarshalAs(UnmanagedType.LPStr)> ByVal lpNewItem As String) As Integer
 
 	Private Const MF_SEPARATOR As Integer = &H800
 	Private Const WM_SYSCOMMAND As Integer = &H112

@@ -28,7 +28,7 @@ Public MustInherit Class UetTesterInterface
     Public Shared Event LeTestStopping As EventHandler
     Public Shared Event ReconnectRequested As EventHandler
 
-    Protected ReadOnly mReporter As IReporter
+    Private ReadOnly mReporter As IReporter
     Private ReadOnly mEngine As UetEngine
     Private mPort As SerialPort
     Private mStatus As TestStatus = TestStatus.IDLE

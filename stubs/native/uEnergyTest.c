@@ -72,7 +72,7 @@ static int geth(void *hh, uet_t **h)
 {
     *h = lookup(hh);
     if (*h && !(*h)->failed) return 0;
-    snprintf(gerr, sizeof gerr, "Invalid handle %p", hh);
+    snprintf(*h ? (*h)->err : gerr, sizeof gerr, "Invalid handle %p%s", hh, *h ? " (its open failed)" : "");
     return -41;
 }
 

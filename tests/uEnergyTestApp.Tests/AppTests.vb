@@ -45,7 +45,7 @@ Public Class ConnectionTests
                    settings.RadBtnCsSourceChip.Checked = True
                    settings.RadBtnNvmTypeSpiFlash.Checked = True
                    settings.RadBtnOtauAppOffset.Checked = True
-                   settings.TextBoxOtauAppOffset.Text = "10000"
+                   settings.TextBoxOtauAppOffset.Text = ""
                End Sub)
         Later(AddressOf settings.BtnOk.PerformClick)
         Assert.Equal("Invalid value for OTAU application offset. Must be hexadecimal, max value 0xFFFF.", CloseMessageBox())
@@ -84,6 +84,7 @@ Public Class TestPanelTests
     Public Sub BadParameterValueReportsOverflow()
         Started()
         Assert.Contains("Overflow during parameter conversion. Correct the parameter value(s).", RunTest("CW TRANSMIT", "300"))
+        Assert.Contains("CW TRANSMIT successful", RunTest("CW TRANSMIT", "39"))
     End Sub
 
     <Fact>
@@ -138,7 +139,7 @@ Public Class TesterInterfaceTests
     <Theory>
     <InlineData("TWO_WIRE", "two-wire", "< LE_Test_Status_Event: success", "< LE_Packet_Report_Event: ")>
     <InlineData("HCI", "hci", "< Command Complete opcode 0x201D status 0x00", "< Command Complete opcode 0x201F status 0x00 packets ")>
-    Public Sub TesterStartsEndsAndResets(ByVal protocol As String, ByVal mode As String, ByVal started As String, ByVal ended As String)
+    Public Sub TesterStartsEndsAndResets(ByVal protocol As String, ByVal mode As String, ByVal startAnswer As String, ByVal endAnswer As String)
         Const port As String = "/dev/ttyUSB9", tester As String = "/tmp/uet-app-tester"
         Started()
         File.Delete(port)
@@ -151,18 +152,18 @@ Public Class TesterInterfaceTests
                                                 s.ComboBoxTesterBaud.SelectedItem = 19200UI
                                                 s.ComboBoxTesterProtocol.SelectedItem = [Enum].Parse(GetType(UetTesterInterface.UartProtocol), protocol)
                                             End Sub)
-                Assert.Contains("Tester interface on " & port, log)
+                Assert.True(log.Contains("Tester interface on " & port), log)
 
-                Assert.Contains(started, LeTester(mode, "rx 3"))
+                Assert.Contains(startAnswer, LeTester(mode, "rx 3"))
                 WaitFor("tests disabled", Function() Not Find(Of ListBox)(Control(), Nothing).Parent.Enabled)
                 Assert.Equal(UetTesterInterface.TestStatus.RX_TEST, Control().TesterIf.Status)
                 Thread.Sleep(500)
-                Assert.InRange(Packets(LeTester(mode, "end"), ended), 1, 1000)
+                Assert.InRange(Packets(LeTester(mode, "end"), endAnswer), 1, 1000)
                 WaitFor("tests enabled", Function() Find(Of ListBox)(Control(), Nothing).Parent.Enabled)
                 Assert.Equal(UetTesterInterface.TestStatus.IDLE, Control().TesterIf.Status)
 
-                Assert.Equal(0, Packets(LeTester(mode, "tx 5 37 0 wait 300 end"), ended))
-                Assert.Contains(If(mode = "hci", "opcode 0x0C03 status 0x00", started), LeTester(mode, "reset"))
+                Assert.Equal(0, Packets(LeTester(mode, "tx 5 37 0 wait 300 end"), endAnswer))
+                Assert.Contains(If(mode = "hci", "opcode 0x0C03 status 0x00", startAnswer), LeTester(mode, "reset"))
                 Assert.Contains("ptest firmware loaded", Connect(reconnect:=False))
             Finally
                 socat.Kill()

@@ -1,0 +1,63 @@
+Public Class UEnergyTestTests
+
+    ' The uEnergyTest plans, one per path (CsKeysSpiFlash, CsKeysImgFile and the 2/4/8-device burns
+    ' repeat others with other values), on the default SPI port and NVM size. The plans
+    ' themselves check the error paths they rest on: bad XML databases and a failed open's invalid
+    ' handle (CsKeysEeprom), short buffers (ReadKey, WriteKey), a read-only target
+    ' (XuvFile), missing custom data and locked NVM (Nvm*).
+    <Theory>
+    <InlineData("CsKeysEeprom")>
+    <InlineData("CsKeysXuvFile")>
+    <InlineData("CsKeysKeyrFile")>
+    <InlineData("CsKeysReadKey")>
+    <InlineData("CsKeysWriteKey")>
+    <InlineData("CsKeysMerge")>
+    <InlineData("CsKeysCrossTarget")>
+    <InlineData("CsKeysOtauApp")>
+    <InlineData("NvmCustomEeprom")>
+    <InlineData("NvmCustomSpiFlash")>
+    <InlineData("NvmEeprom")>
+    <InlineData("NvmSpiFlash")>
+    <InlineData("NvmSpiFlashAltPios")>
+    <InlineData("16DeviceParallelEepromBurn")>
+    Public Sub PlanPasses(ByVal plan As String)
+        PlanRunner.AssertPlan(PlanRunner.RunPlan("uEnergyTest", plan), plan, True, 0)
+    End Sub
+
+    ' A wrong input ends the plan FAILED with the step that met it named, counted once.
+    <Fact>
+    Public Sub WrongInputsFailAtTheirStep()
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "uet_inputs")
+        If IO.Directory.Exists(folder) Then IO.Directory.Delete(folder, True)
+        IO.Directory.CreateDirectory(folder)
+        For Each f As String In IO.Directory.GetFiles(PlanRunner.TestFilesFolder)
+            IO.File.Copy(f, IO.Path.Combine(folder, IO.Path.GetFileName(f)))
+            IO.File.SetAttributes(IO.Path.Combine(folder, IO.Path.GetFileName(f)), IO.FileAttributes.Normal)
+        Next
+        IO.File.WriteAllText(IO.Path.Combine(folder, "special_csdb.xml"), "<csdb><key name=""x""")
+        IO.File.WriteAllText(IO.Path.Combine(folder, "read3.keyr"), "bdaddr = 1 2 3" & vbLf)
+        Try
+            ' A merged key that does not match fails the merge plan, whatever the later reads give.
+            Dim log As String = PlanRunner.RunPlan("uEnergyTest", "CsKeysMerge", testFiles:=folder)
+            PlanRunner.AssertPlan(log, "CsKeysMerge", False, 1)
+            Assert.Contains("ERROR: Value set in keyr file did not merge", log)
+
+            IO.File.Delete(IO.Path.Combine(folder, "read2.keyr"))
+            log = PlanRunner.RunPlan("uEnergyTest", "CsKeysKeyrFile", testFiles:=folder)
+            PlanRunner.AssertPlan(log, "CsKeysKeyrFile", False, 1)
+            Assert.Contains("uetCsCacheReadFromFile: FAILED (expected: 0 got: -40", log)
+
+            log = PlanRunner.RunPlan("uEnergyTest", "CsKeysReadKey", testFiles:=folder)
+            PlanRunner.AssertPlan(log, "CsKeysReadKey", False, 1)
+            Assert.Contains("uetOpen: FAILED (expected: 0 got: -40", log)
+
+            ' The input image must be read-only for the write-refusal step to run.
+            log = PlanRunner.RunPlan("uEnergyTest", "CsKeysXuvFile", testFiles:=folder)
+            PlanRunner.AssertPlan(log, "CsKeysXuvFile", False, 1)
+            Assert.Contains("read1.xuv needs to be read-only", log)
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+End Class
