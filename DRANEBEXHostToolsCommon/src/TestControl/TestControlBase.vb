@@ -41,6 +41,15 @@ Namespace TestControl
         Private mTransport As ITransport
         Private mContinuousTest As TestBase
 
+        ''' <summary>
+        ''' Scales the size limits a parent sets along with the control, so the scaled layout fits.
+        ''' </summary>
+        Protected Overrides Sub ScaleControl(ByVal factor As SizeF, ByVal specified As BoundsSpecified)
+            MinimumSize = New Size(CInt(MinimumSize.Width * factor.Width), CInt(MinimumSize.Height * factor.Height))
+            MaximumSize = New Size(CInt(MaximumSize.Width * factor.Width), CInt(MaximumSize.Height * factor.Height))
+            MyBase.ScaleControl(factor, specified)
+        End Sub
+
         Public Sub New()
             ParameterGrid.Columns.Add("Parameter", "Parameter")
             ParameterGrid.Columns.Add("Value", "Value")
