@@ -13,7 +13,8 @@
  *   TF_SIM_UNLOCK_KEY    the devices' SPI unlock key, 16 hex digits (default 0123456789abcdef)
  *   TF_SIM_PROGRAM_MS    time one programming run takes (default 1000)
  *   TF_SIM_UNPOWERED_FILE  a file holding a hex mask of the SPI ports without power, re-read on
- *                        every call (ops on them fail with FLASH_ERROR_XAP_ERROR) */
+ *                        every call: they cannot be opened, and other calls on them fail with
+ *                        FLASH_ERROR_XAP_ERROR */
 #include <ctype.h>
 #include <pthread.h>
 #include <stdint.h>
