@@ -78,8 +78,8 @@ Friend Module AppDriver
     End Function
 
     ''' <summary>
-    ''' Answers the connection dialog with the given choices (on top of: CS from ptest, no OTAU
-    ''' CS, no tester interface) and OK; returns what the General report gained.
+    ''' Answers the connection dialog with the given choices (on top of: the ptest firmware beside
+    ''' the tests, CS from ptest, no OTAU CS, no tester interface) and OK; returns what the General report gained.
     ''' </summary>
     Public Function Connect(Optional ByVal choose As Action(Of ConnectionSettings) = Nothing, Optional ByVal reconnect As Boolean = True) As String
         Dim settings As ConnectionSettings = ConnectionDialog(reconnect)
@@ -87,6 +87,8 @@ Friend Module AppDriver
                    settings.RadBtnCsSourcePtest.Checked = True
                    settings.RadBtnOtauCsDisabled.Checked = True
                    settings.ChkBoxTesterIfEnable.Checked = False
+                   ' The ptest firmware file as the user browses to it: the one beside the tests.
+                   GetType(ConnectionSettings).GetField("mPtestFirmwarePath", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(settings, IO.Path.GetFullPath("ptest_DRANEBEX101x.xbv"))
                    If choose IsNot Nothing Then choose(settings)
                End Sub)
         Return PressOk(settings)
