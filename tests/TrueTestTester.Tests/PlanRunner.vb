@@ -91,4 +91,14 @@ Friend Module PlanRunner
         Assert.Contains("* PLAN " & plan & If(passed, " PASSED", " FAILED"), log)
         Assert.Contains("TOTAL OF " & failures & " FAILURE(S)", log)
     End Sub
+
+    ''' <summary>
+    ''' Asserts the step line the plan logged: a PASSED step means the plan passed with 0 failures,
+    ''' any other means it failed with that one failure.
+    ''' </summary>
+    Public Sub AssertStep(ByVal log As String, ByVal plan As String, ByVal stepLine As String)
+        Dim passed As Boolean = stepLine.EndsWith("PASSED")
+        AssertPlan(log, plan, passed, If(passed, 0, 1))
+        Assert.Contains(stepLine, log)
+    End Sub
 End Module

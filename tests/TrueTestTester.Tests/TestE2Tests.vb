@@ -39,9 +39,7 @@ Public Class TestE2Tests
         Environment.SetEnvironmentVariable("TE2_SIM_CHIP", chip)
         Environment.SetEnvironmentVariable("TE2_SIM_UNLOCK_KEY", deviceKey)
         Dim log As String = PlanRunner.RunPlan("TestE2", plan, option1:=chip, unlockKey:=typedKey)
-        Dim passed As Boolean = stepLine.EndsWith("PASSED")
-        PlanRunner.AssertPlan(log, plan, passed, If(passed, 0, 1))
-        Assert.Contains(stepLine, log)
+        PlanRunner.AssertStep(log, plan, stepLine)
     End Sub
 
     <Fact>

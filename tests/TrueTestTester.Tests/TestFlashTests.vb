@@ -48,9 +48,7 @@ Public Class TestFlashTests
         Environment.SetEnvironmentVariable(setting, value)
         Dim log As String = PlanRunner.RunPlan("TestFlash", plan, option1:="BlueCore", unlockKey:=typedKey)
         If setting = "TF_SIM_UNPOWERED_FILE" Then IO.File.Delete(value)
-        Dim passed As Boolean = stepLine.EndsWith("PASSED")
-        PlanRunner.AssertPlan(log, plan, passed, If(passed, 0, 1))
-        Assert.Contains(stepLine, log)
+        PlanRunner.AssertStep(log, plan, stepLine)
     End Sub
 
     <Fact>
