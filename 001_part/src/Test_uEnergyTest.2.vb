@@ -371,39 +371,35 @@ Partial Class Test_uEnergyTest
                 End If
             End If
 
+            ResetArray(data, data.Length)
+            keyReadSize = 1
+            If rc = 1 Then rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheReadItem(handle, XTAL_TRIM_KEY_NAME, data, keyReadSize), 0, _
+                "uetCsCacheReadItem (xtal_trim)")
             If rc = 1 Then
-                ResetArray(data, data.Length)
-                keyReadSize = 1
-                rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheReadItem(handle, XTAL_TRIM_KEY_NAME, data, keyReadSize), 0, _
-                    "uetCsCacheReadItem (xtal_trim)")
-                If rc = 1 Then
-                    ' The earlier write set the trim to 0; the merge is expected to replace it with
-                    ' &H20 from the keyr file.
-                    If data(0) <> &H20S Then
-                        Log("ERROR: Explicit set to default in keyr file did not merge")
-                        IncrementFailures()
-                        rc = 0
-                    End If
+                ' The earlier write set the trim to 0; the merge is expected to replace it with
+                ' &H20 from the keyr file.
+                If data(0) <> &H20S Then
+                    Log("ERROR: Explicit set to default in keyr file did not merge")
+                    IncrementFailures()
+                    rc = 0
                 End If
             End If
 
+            ResetArray(data, data.Length)
+            keyReadSize = 8
+            If rc = 1 Then rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheReadItem(handle, USER_KEYS_KEY_NAME, data, keyReadSize), 0, _
+                "uetCsCacheReadItem (user_keys)")
             If rc = 1 Then
-                ResetArray(data, data.Length)
-                keyReadSize = 8
-                rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheReadItem(handle, USER_KEYS_KEY_NAME, data, keyReadSize), 0, _
-                    "uetCsCacheReadItem (user_keys)")
-                If rc = 1 Then
-                    For i = 0US To 7US
-                        ' Any value other than the &HDEAD marker shows the merge changed a key the
-                        ' keyr file does not set.
-                        If data(i) <> &HDEADUS Then
-                            Log("ERROR: Value not set by keyr was affected by merge")
-                            IncrementFailures()
-                            rc = 0
-                            Exit For
-                        End If
-                    Next
-                End If
+                For i = 0US To 7US
+                    ' Any value other than the &HDEAD marker shows the merge changed a key the
+                    ' keyr file does not set.
+                    If data(i) <> &HDEADUS Then
+                        Log("ERROR: Value not set by keyr was affected by merge")
+                        IncrementFailures()
+                        rc = 0
+                        Exit For
+                    End If
+                Next
             End If
         End If
         returnValue = rc

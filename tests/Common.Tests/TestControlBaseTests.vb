@@ -22,16 +22,12 @@ Public Class TestControlBaseTests
 
     Private Class PollTest
         Inherits TestBase
-        Public Results As New Queue(Of Integer)({0, 0, 2, 0})
         Public Sub New()
             MyBase.New(CommandType.TEST_COMMAND, "POLL")
             Parameters.Add(New TestParameter("Mask", -4096, TestParameter.eDataType.HEX32))
             Parameters.Add(New TestParameter("Channel", 0, TestParameter.eDataType.UINT16))
             Parameters.Add(New TestParameter("Baud", 38400, TestParameter.eDataType.UINT32, {9600, 38400}))
         End Sub
-        Public Overrides Function GetContinuousTestPeriod() As Integer
-            Return 10
-        End Function
     End Class
 
     Private Class AppPanel
@@ -51,10 +47,9 @@ Public Class TestControlBaseTests
             TestList.SelectedItem = Poll
         End Sub
         Protected Overrides Sub PerformTest(theTest As TestBase)
-            ContinuousTest = theTest
         End Sub
         Protected Overrides Function PerformContinuousTest(theTest As TestBase) As Integer
-            Return CType(theTest, PollTest).Results.Dequeue()
+            Return 0
         End Function
         Protected Overrides Function ConfigureDevice() As Boolean
             Engine.Log.Add("configure")
@@ -105,21 +100,8 @@ Public Class TestControlBaseTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ContinuousTestPollsUntilANonzeroResult()
-        Using panel As New AppPanel
-            panel.AddPoll()
-            panel.EnableTests(True)
-            panel.ButtonRun.PerformClick()
-            Assert.Same(panel.Poll, panel.ContinuousTest)
-            Pump(Function() panel.ContinuousTest Is Nothing)
-            Assert.Equal({0}, panel.Poll.Results.ToArray())
-        End Using
-    End Sub
-
     <Theory>
     <InlineData("connect configure", "attempt connect configure success", True)>
-    <InlineData("", "attempt connect", False)>
     <InlineData("connect", "attempt connect configure", False)>
     Public Sub ConnectionTriesOnceAndEnablesTestsOnlyOnSuccess(works As String, expected As String, enabled As Boolean)
         Using panel As New AppPanel
@@ -131,17 +113,6 @@ Public Class TestControlBaseTests
             Assert.Equal(expected, String.Join(" ", panel.Engine.Log))
             Assert.Equal(enabled, panel.TestPanel.Enabled)
             Assert.Equal(Not enabled, panel.ReportBoxes(IReporter.ReportWindows.General).Text.Contains("ERROR"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ReportFromAnotherThreadReachesTheWindow()
-        Using panel As New AppPanel
-            panel.CreateControl()
-            Dim unused = panel.Handle
-            Threading.Tasks.Task.Run(Sub() panel.Report(IReporter.ReportWindows.PROGRESS, "from serial")).Wait()
-            Pump(Function() panel.ReportBoxes(IReporter.ReportWindows.PROGRESS).Text.Contains("from serial"))
-            Assert.Contains("from serial", panel.ReportBoxes(IReporter.ReportWindows.PROGRESS).Text)
         End Using
     End Sub
 

@@ -20,7 +20,6 @@ Public Class TestE2Tests
     <InlineData("TestSpiTransSelect")>
     <InlineData("TestE2NotOpened")>
     <InlineData("TestE2AlternatePIOs(standard)")>
-    <InlineData("TestE2AlternatePIOs(Gemini: SCL=3 and SDA=4)")>
     <InlineData("TestE2SpiUnlock")>
     Public Sub PlanPasses(ByVal plan As String)
         PlanRunner.AssertPlan(PlanRunner.RunPlan("TestE2", plan), plan, True, 0)

@@ -1,7 +1,7 @@
 Public Class UEnergyTestTests
 
-    ' The uEnergyTest plans, one per path (CsKeysSpiFlash, CsKeysImgFile and the 2/4/8-device burns
-    ' repeat others with other values), on the default SPI port and NVM size. The plans
+    ' The uEnergyTest plans, one per path (CsKeysSpiFlash, CsKeysImgFile, NvmCustomEeprom, the
+    ' 2/4/8-device burns repeat others with other values; NvmSpiFlashAltPios holds NvmSpiFlash), on the default SPI port and NVM size. The plans
     ' themselves check the error paths they rest on: bad XML databases and a failed open's invalid
     ' handle (CsKeysEeprom), short buffers (ReadKey, WriteKey), a read-only target
     ' (XuvFile), missing custom data and locked NVM (Nvm*).
@@ -14,10 +14,8 @@ Public Class UEnergyTestTests
     <InlineData("CsKeysMerge")>
     <InlineData("CsKeysCrossTarget")>
     <InlineData("CsKeysOtauApp")>
-    <InlineData("NvmCustomEeprom")>
     <InlineData("NvmCustomSpiFlash")>
     <InlineData("NvmEeprom")>
-    <InlineData("NvmSpiFlash")>
     <InlineData("NvmSpiFlashAltPios")>
     <InlineData("16DeviceParallelEepromBurn")>
     Public Sub PlanPasses(ByVal plan As String)
@@ -35,12 +33,12 @@ Public Class UEnergyTestTests
             IO.File.SetAttributes(IO.Path.Combine(folder, IO.Path.GetFileName(f)), IO.FileAttributes.Normal)
         Next
         IO.File.WriteAllText(IO.Path.Combine(folder, "special_csdb.xml"), "<csdb><key name=""x""")
-        IO.File.WriteAllText(IO.Path.Combine(folder, "read3.keyr"), "bdaddr = 1 2 3" & vbLf)
+        IO.File.WriteAllText(IO.Path.Combine(folder, "read3.keyr"), "bdaddr = 0x0000 0x5B00 0x0002" & vbLf & "crystal_ftrim = 0x0021" & vbLf)
         Try
             ' A merged key that does not match fails the merge plan, whatever the later reads give.
             Dim log As String = PlanRunner.RunPlan("uEnergyTest", "CsKeysMerge", testFiles:=folder)
             PlanRunner.AssertPlan(log, "CsKeysMerge", False, 1)
-            Assert.Contains("ERROR: Value set in keyr file did not merge", log)
+            Assert.Contains("ERROR: Explicit set to default in keyr file did not merge", log)
 
             IO.File.Delete(IO.Path.Combine(folder, "read2.keyr"))
             log = PlanRunner.RunPlan("uEnergyTest", "CsKeysKeyrFile", testFiles:=folder)

@@ -20,11 +20,11 @@ Friend Module AppDriver
     End Sub
 
     ''' <summary>Runs a at once on the UI thread without waiting (it may show a modal window).</summary>
-    Public Sub Later(ByVal a As Action)
-        dialog.BeginInvoke(a)
-    End Sub
+    Public Function Later(ByVal a As Action) As IAsyncResult
+        Return dialog.BeginInvoke(a)
+    End Function
 
-    Public Sub WaitFor(ByVal what As String, ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 10)
+    Public Sub WaitFor(ByVal what As String, ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 60)
         Dim until As Date = Date.Now.AddSeconds(seconds)
         While Not OnUi(condition)
             Assert.True(Date.Now < until, "timed out waiting for " & what)

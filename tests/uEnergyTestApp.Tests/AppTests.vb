@@ -47,8 +47,11 @@ Public Class ConnectionTests
                    settings.RadBtnOtauAppOffset.Checked = True
                    settings.TextBoxOtauAppOffset.Text = ""
                End Sub)
-        Later(AddressOf settings.BtnOk.PerformClick)
+        Dim refusing As IAsyncResult = Later(AddressOf settings.BtnOk.PerformClick)
         Assert.Equal("Invalid value for OTAU application offset. Must be hexadecimal, max value 0xFFFF.", CloseMessageBox())
+        ' A click made before this handler returns (inside the closing message box's loop) would
+        ' have its OK undone by this handler.
+        WaitFor("the refusal", Function() refusing.IsCompleted)
         Assert.True(OnUi(Function() settings.Visible))
 
         OnUiDo(Sub() settings.TextBoxOtauAppOffset.Text = "0")
