@@ -32,6 +32,8 @@ Friend Class MainWindow
         Public NvmSize As UInteger
         Public Option1 As String
         Public TestFilesFolder As String
+        Public NumAttempts As UInteger
+        Public StopOnFail As Boolean
     End Structure
     Private Enum State As Integer
         State_Uninitialised = 0
@@ -209,7 +211,7 @@ Friend Class MainWindow
         currentTestObj.Close()
 
         'Number of attempts
-        Dim numAttempts As UInteger = CType(DefInstance.NumTests.Text, UInteger)
+        Dim numAttempts As UInteger = testCfg.NumAttempts
 
         ' The failure count is reset so the summary counts only this run of attempts.
         currentTestObj.NumFailures = 0
@@ -250,13 +252,13 @@ Friend Class MainWindow
         ' is unchecked. testStatus starts at 1, so the first attempt always runs. For example,
         ' with 5 attempts, stop-on-fail checked and a failure on attempt 2, attempt becomes 3, the
         ' loop ends and completedAttempts is 2.
-        Do While (attempt <= numAttempts) And ((testStatus = 1) OrElse (Not StopOnFailChkBox.Checked))
+        Do While (attempt <= numAttempts) And ((testStatus = 1) OrElse (Not testCfg.StopOnFail))
             Log("***********************************************************")
             Log("ATTEMPT " & attempt & "/" & numAttempts)
             Log("***********************************************************")
 
             logFile.Write("ATTEMPT " & attempt & "/" & numAttempts & vbNewLine)
-            DefInstance.TestStatus.Text = attempt & "/" & numAttempts
+            DefInstance.Invoke(New MethodInvoker(Sub() DefInstance.TestStatus.Text = attempt & "/" & numAttempts))
             ' The test object is told the attempt number and total before each plan invocation.
             currentTestObj.TestBoundary(attempt, numAttempts)
             timeBefore = Environment.TickCount
@@ -286,7 +288,7 @@ Friend Class MainWindow
         Log("* " & completedAttempts & " of " & numAttempts & " TESTS COMPLETED WITH A TOTAL OF " & currentTestObj.NumFailures & " FAILURE(S)")
         ' The loop only ends before numAttempts when a run failed with stop-on-fail checked, so
         ' this test identifies an early stop.
-        If StopOnFailChkBox.Checked AndAlso completedAttempts < numAttempts Then
+        If testCfg.StopOnFail AndAlso completedAttempts < numAttempts Then
             Log("* Stop on fail option prevented further tests")
         End If
         Log("***********************************************************")
@@ -330,6 +332,15 @@ Friend Class MainWindow
     End Sub
 
     Private Sub MainWindow_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
+        ' A run still going is ended as Stop ends it. Its last log lines are let through while it
+        ' unwinds, so it has finished before the log file closes.
+        If Not testThread Is Nothing AndAlso testThread.IsAlive Then
+            testThread.Abort()
+            Do
+                Application.DoEvents()
+            Loop Until testThread.Join(50)
+            currentTestObj.Close()
+        End If
         logFile.Close()
 
         'The test files folder is our configuration data
@@ -385,6 +396,9 @@ Friend Class MainWindow
 
             ' A trailing backslash is added so file names can be appended directly to the folder.
             testCfg.TestFilesFolder = Me.TestFilesFolderEdit.Text & "\"
+
+            testCfg.NumAttempts = CType(NumTests.Text, UInteger)
+            testCfg.StopOnFail = StopOnFailChkBox.Checked
 
             'Launch new thread
             testThread = New System.Threading.Thread(AddressOf RunTestFunc)

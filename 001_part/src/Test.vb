@@ -216,29 +216,31 @@ Friend MustInherit Class Test
         Dim bytes1() As Byte, bytes2() As Byte
         Dim i As Long
         Dim result As Integer = PASS
-        Dim stream1 As New System.IO.FileStream(File1, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-        Dim stream2 As New System.IO.FileStream(File2, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-        Dim len1 As Long, len2 As Long
-        Dim reader1 As New System.IO.BinaryReader(stream1)
-        Dim reader2 As New System.IO.BinaryReader(stream2)
+        ' Using closes the first file even when the second fails to open or a read throws.
+        Using stream1 As New System.IO.FileStream(File1, System.IO.FileMode.Open, System.IO.FileAccess.Read), _
+              stream2 As New System.IO.FileStream(File2, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+            Dim len1 As Long, len2 As Long
+            Dim reader1 As New System.IO.BinaryReader(stream1)
+            Dim reader2 As New System.IO.BinaryReader(stream2)
 
-        len1 = FileLen(File1)
-        len2 = FileLen(File2)
+            len1 = FileLen(File1)
+            len2 = FileLen(File2)
 
-        If len1 <> len2 Then
-            result = FAIL
-        Else
-            bytes1 = reader1.ReadBytes(CInt(len1))
-            bytes2 = reader2.ReadBytes(CInt(len2))
-            For i = 0 To len1 - 1
-                If bytes1(CInt(i)) <> bytes2(CInt(i)) Then
-                    result = FAIL
-                End If
-            Next
-        End If
+            If len1 <> len2 Then
+                result = FAIL
+            Else
+                bytes1 = reader1.ReadBytes(CInt(len1))
+                bytes2 = reader2.ReadBytes(CInt(len2))
+                For i = 0 To len1 - 1
+                    If bytes1(CInt(i)) <> bytes2(CInt(i)) Then
+                        result = FAIL
+                    End If
+                Next
+            End If
 
-        reader1.Close()
-        reader2.Close()
+            reader1.Close()
+            reader2.Close()
+        End Using
 
         Return result
     End Function
@@ -273,14 +275,14 @@ Friend MustInherit Class Test
     End Property
 
     ''' <summary>
-    ''' Empty when unlocking is not selected; otherwise the entered key with surrounding whitespace
-    ''' removed.
+    ''' Empty when unlocking is not selected; otherwise the entered key, read on the window's
+    ''' thread, with surrounding whitespace removed.
     ''' </summary>
     Protected Shared ReadOnly Property SPIUnlockKey As String
         Get
             Dim key As String = String.Empty
             If MainWindow.DefInstance.CheckBoxSPIUnlock.Checked Then
-                key = MainWindow.DefInstance.TextBoxSPIUnlockKey.Text.Trim()
+                key = CStr(MainWindow.DefInstance.Invoke(New Func(Of String)(Function() MainWindow.DefInstance.TextBoxSPIUnlockKey.Text))).Trim()
             End If
             Return key
         End Get

@@ -457,10 +457,12 @@ Friend Class Test_TestE2
             ' bad case
             If broadcastMask = 0 Then
                 If Not CheckForDetectedDevices(expectedMask) Then
+                    te2Close()
                     Return 0
                 End If
             End If
             If CheckForFailedDevices(expectedMask) Then
+                te2Close()
                 Return 0
             End If
             ' close handle and return
@@ -475,10 +477,12 @@ Friend Class Test_TestE2
             ' bad case
             If broadcastMask = 0 Then
                 If Not CheckForDetectedDevices(expectedMask) Then
+                    te2Close()
                     Return 0
                 End If
             End If
             If CheckForFailedDevices(expectedMask) Then
+                te2Close()
                 Return 0
             End If
             ' close handle and return
@@ -783,8 +787,10 @@ Friend Class Test_TestE2
 
         'Acid to unlock Fw and set correct unlock key (as maybe different from Vultan's default)
         If RunTE2Test(Init(-1), 0, "te2OpenSpiUnlock") <> 1 Then Return result
+        te2Close()
         'open other chip-family (depending on chip running the test) and include Acid to lock it
         If RunTE2Test(Init(-1), 0, "te2OpenSpiUnlock") <> 1 Then Return result
+        te2Close()
 
         result = 1
 

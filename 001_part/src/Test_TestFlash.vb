@@ -1171,6 +1171,7 @@ Class Test_TestFlash
 
         If chipFamily = ChipFamilies.uEnergy Then
             If RunTest(flSetFlashType(1), TF_PASS, "flSetFlashType") <> 1 Then
+                flClose()
                 Exit Function
             End If
         End If
@@ -1464,8 +1465,8 @@ Class Test_TestFlash
             Exit Function
         End If
 
-        ' From here on the function's return value is whatever get_firmware_id returned. Later
-        ' steps report only through RunTest.
+        ' From here on the function's return value is whatever get_firmware_id returned, unless a
+        ' later step fails.
         TestPS = get_firmware_id(firmware_id, sizes(0), uVersion)
         Log("Firmware ID = " & CStr(firmware_id))
 
@@ -1475,7 +1476,7 @@ Class Test_TestFlash
         ' Key 1 (PSKEY_BDADDR) is saved first so that its first 4 words can be written back after
         ' the test.
         If RunTest(read_ps(1, saved(0), 16, byte_count), TP_PASS, "read_ps") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
         set_stores(1)
         Randomize()
@@ -1488,11 +1489,11 @@ Class Test_TestFlash
         Next
 
         If RunTest(write_ps_verify(1, stores(0), 4), TP_PASS, "write_ps_verify") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
         set_stores(7)
         If RunTest(read_ps(1, data(0), 16, byte_count), TP_PASS, "read_ps") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
 
         i = 0
@@ -1502,7 +1503,7 @@ Class Test_TestFlash
             If data(i) <> stores(i) Then
                 Log("ERROR: Data mismatch")
                 IncrementFailures()
-                Exit Function
+                GoTo PsFailed
             End If
             i += 1
         Loop While i < byte_count
@@ -1510,28 +1511,34 @@ Class Test_TestFlash
 
 
         If RunTest(write_ps(1, saved(0), 4), TP_PASS, "write_ps") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
         If RunTest(clear_ps(PSKEY_USR0), TP_PASS, "clear_ps") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
 
         ' After clear_ps the key must no longer be readable, so a read failure is the expected
         ' result.
         If RunTest(read_ps(PSKEY_USR0, data(0), 16, byte_count), TP_FAIL, "read_ps") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
 
         data(0) = 1
 
         ' &H420 is 1056, the same key as PSKEY_AMUX_AIO1. The write is expected to fail.
         If RunTest(write_ps_verify(&H420S, data(0), 1), TP_FAIL, "write_ps_verify") <> 1 Then
-            Exit Function
+            GoTo PsFailed
         End If
 
         If RunTest(close_ps(), TP_PASS, "close_ps") <> 1 Then
-            Exit Function
+            TestPS = 0
         End If
+        Exit Function
+
+PsFailed:
+        ' A failed step after open_ps closes the store and fails the plan.
+        close_ps()
+        TestPS = 0
     End Function
 
 #End Region
@@ -1803,6 +1810,7 @@ Class Test_TestFlash
 
             If type = 1 AndAlso mUseAltSpifPios Then
                 If RunTest(tf.SetPios(ALT_SPIF_PIO_SCLK, ALT_SPIF_PIO_MISO), TF_PASS, "SetPios") <> 1 Then
+                    tf.Close()
                     Exit Function
                 End If
             End If

@@ -441,7 +441,8 @@ Partial Class Test_uEnergyTest
             If rc <> 1 Then GoTo NoClose
         End If
 
-        If OpenWithCloseOnFailure(Test.ConnTarget.MASTER, handle, Nothing) <> 1 Then
+        ' After a failed step the first handle is left for the final uetClose; none is reopened.
+        If rc = 1 AndAlso OpenWithCloseOnFailure(Test.ConnTarget.MASTER, handle, Nothing) <> 1 Then
             ' Same jump: returnValue is still 0 and the final uetClose is skipped.
             GoTo NoClose
         End If

@@ -575,11 +575,10 @@ Partial Friend Class Test_uEnergyTest
 
         If rv = PASS Then
             If OpenWithCloseOnFailure(ConnTarget.MASTER, devHandle, Nothing) <> PASS Then
-                rv = FAIL
+                Return FAIL
             End If
 
-            ' And does not short-circuit, so GetChipType() is called even after rv fails. The file
-            ' tests run only on Bdk.
+            ' The file tests run only on Bdk.
             If rv = PASS And GetChipType() = ChipType.Bdk Then 'Bdk specific test
                 rv = TestNvmCustomReadWriteSpiFlashFiles(devHandle)
             ElseIf rv = PASS Then

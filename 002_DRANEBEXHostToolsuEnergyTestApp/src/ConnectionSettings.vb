@@ -185,6 +185,7 @@ Public Class ConnectionSettings : Inherits Form : Implements ITransport
     Private Sub LoadSpiPorts()
         'Clear down the ports before re-adding
         ComboSpiPorts.Items.Clear()
+        mSPIPorts.Clear()
 
         GetAvailableSpiPorts()
         ComboSpiPorts.Enabled = mSPIPorts.Count > 0
@@ -194,6 +195,7 @@ Public Class ConnectionSettings : Inherits Form : Implements ITransport
             ' Prevents accepting the dialog when there is no transport to select.
             BtnOk.Enabled = False
         Else
+            BtnOk.Enabled = True
             For Each Port As String In mSPIPorts.Keys
                 ComboSpiPorts.Items.Add(Port)
             Next
@@ -227,14 +229,15 @@ Public Class ConnectionSettings : Inherits Form : Implements ITransport
             'In case the file doesn't exist or is not as expected, default to the built-in version.
             mPtestSettingsRegKeyPath = PTEST_SETTINGS_REG_KEY_PATH & "\" & 2UI.ToString() & "." & 4UI.ToString() & "." & 4UI.ToString() & "\"
             Try
-                Dim reader As StreamReader = File.OpenText(Application.StartupPath & "\" & INSTALL_VERSION_FILE_NAME)
-                Dim verFileLine As String = reader.ReadLine()
-                Dim regex As Regex = New Regex("^(\d+\.\d+\.\d+)\.\d+$")
-                ' A missing file or an unexpected line keeps the built-in path, because the Catch
-                ' ignores every failure.
-                If verFileLine IsNot Nothing AndAlso regex.IsMatch(verFileLine) Then
-                    mPtestSettingsRegKeyPath = PTEST_SETTINGS_REG_KEY_PATH & "\" & regex.Replace(verFileLine, "$1") & "\"
-                End If
+                Using reader As StreamReader = File.OpenText(Application.StartupPath & "\" & INSTALL_VERSION_FILE_NAME)
+                    Dim verFileLine As String = reader.ReadLine()
+                    Dim regex As Regex = New Regex("^(\d+\.\d+\.\d+)\.\d+$")
+                    ' A missing file or an unexpected line keeps the built-in path, because the
+                    ' Catch ignores every failure.
+                    If verFileLine IsNot Nothing AndAlso regex.IsMatch(verFileLine) Then
+                        mPtestSettingsRegKeyPath = PTEST_SETTINGS_REG_KEY_PATH & "\" & regex.Replace(verFileLine, "$1") & "\"
+                    End If
+                End Using
             Catch
             End Try
         End If

@@ -86,6 +86,7 @@ Public Class UetEngine
     End Function
 
     Public Sub Disconnect() Implements IDeviceControl.Disconnect
+        If mConnected Then CloseConnectionHandle()
         mConnected = False
     End Sub
 

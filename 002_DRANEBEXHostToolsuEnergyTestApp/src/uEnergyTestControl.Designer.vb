@@ -9,6 +9,9 @@ Partial Class uEnergyTestControl
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            RemoveHandler UetTesterInterface.LeTestStarting, AddressOf Me.testerIf_LeTestStarting
+            RemoveHandler UetTesterInterface.LeTestStopping, AddressOf Me.testerIf_LeTestStopping
+            RemoveHandler UetTesterInterface.ReconnectRequested, AddressOf Me.testerIf_ReconnectRequested
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -26,7 +26,7 @@ Public Class uEnergyTestControl
 
         AddHandler UetTesterInterface.LeTestStarting, AddressOf Me.testerIf_LeTestStarting
         ' These are Shared events, so the handlers fire for any tester interface instance and keep
-        ' this control referenced.
+        ' this control referenced until Dispose removes them.
         AddHandler UetTesterInterface.LeTestStopping, AddressOf Me.testerIf_LeTestStopping
         AddHandler UetTesterInterface.ReconnectRequested, AddressOf Me.testerIf_ReconnectRequested
 

@@ -4,7 +4,7 @@ Public Class HidDfuTests
     ' it in DFU mode, and the reset at the end of BackupUpgrade starts the firmware SendCommand needs.
     <Fact>
     Public Sub PlansPassOnOneDevice()
-        Environment.SetEnvironmentVariable("HIDDFU_SIM_OP_MS", "300")
+        Environment.SetEnvironmentVariable("HIDDFU_SIM_OP_MS", "1000")
         Environment.SetEnvironmentVariable("HIDDFU_SIM_MODE", "dfu")
         Try
             For Each plan As String In {"Versions", "ConnectDisconnect", "BackupUpgrade", "SendCommand"}

@@ -16,6 +16,8 @@ Friend Module PlanRunner
 
     Public Function Form() As MainWindow
         If window Is Nothing Then
+            ' A control touched from another thread throws, as it does under a debugger.
+            Control.CheckForIllegalCrossThreadCalls = True
             Dim shown As New ManualResetEvent(False)
             Dim ui As New Thread(Sub()
                                      Dim w As MainWindow = MainWindow.DefInstance
@@ -55,9 +57,9 @@ Friend Module PlanRunner
 
     ''' <summary>
     ''' Runs one plan and returns the on-screen log of the run. Options left Nothing keep the
-    ''' window's default choice.
+    ''' window's default choice. With wait False the log so far is returned once Run is pressed.
     ''' </summary>
-    Public Function RunPlan(ByVal dll As String, ByVal plan As String, Optional ByVal nvmSize As String = Nothing, Optional ByVal option1 As String = Nothing, Optional ByVal masterPort As String = Nothing, Optional ByVal slavePort As String = Nothing, Optional ByVal unlockKey As String = Nothing, Optional ByVal attempts As Integer = 1, Optional ByVal testFiles As String = Nothing) As String
+    Public Function RunPlan(ByVal dll As String, ByVal plan As String, Optional ByVal nvmSize As String = Nothing, Optional ByVal option1 As String = Nothing, Optional ByVal masterPort As String = Nothing, Optional ByVal slavePort As String = Nothing, Optional ByVal unlockKey As String = Nothing, Optional ByVal attempts As Integer = 1, Optional ByVal testFiles As String = Nothing, Optional ByVal wait As Boolean = True) As String
         SelectDll(dll)
         Dim worker As Thread = OnUi(Function()
                                         CType(GetType(MainWindow).GetProperty("TestFilesFolderEdit", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window), TextBox).Text = If(testFiles, TestFilesFolder)
@@ -70,12 +72,27 @@ Friend Module PlanRunner
                                         window.TextBoxSPIUnlockKey.Text = If(unlockKey, "")
                                         window.NumTests.Text = attempts.ToString()
                                         GetType(MainWindow).GetMethod("ToolBar1_ButtonClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(window, New Object() {window.ToolBar1, New ToolBarButtonClickEventArgs(window.RunTests)})
-                                        Return CType(GetType(MainWindow).GetField("testThread", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window), Thread)
+                                        Return LastWorker()
                                     End Function)
-        If worker IsNot Nothing Then
+        If worker IsNot Nothing AndAlso wait Then
             Assert.True(worker.Join(TimeSpan.FromMinutes(5)), "plan " & plan & " did not finish")
         End If
         Return OnUi(Function() window.EditLog.Text)
+    End Function
+
+    Private Function LastWorker() As Thread
+        Return CType(GetType(MainWindow).GetField("testThread", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window), Thread)
+    End Function
+
+    ''' <summary>
+    ''' Closes the window as its menu does and returns the worker of its last run; the next Form
+    ''' call opens a new window.
+    ''' </summary>
+    Public Function CloseWindow() As Thread
+        Dim last As Thread = LastWorker()
+        OnUi(Sub() window.Close())
+        window = Nothing
+        Return last
     End Function
 
     Private Sub Choose(ByVal combo As ComboBox, ByVal text As String)

@@ -18,4 +18,18 @@ Public Class StartupTests
         Assert.False(PlanRunner.OnUi(Function() form.ConnSlave.Enabled))
     End Sub
 
+    ' A plan still running when the window closes ends with it, so nothing goes on logging into
+    ' the closed window and log file.
+    <Fact>
+    Public Sub ClosingTheWindowEndsTheRunningPlan()
+        Environment.SetEnvironmentVariable("TF_SIM_PROGRAM_MS", "3000")
+        Try
+            PlanRunner.RunPlan("TestFlash", "TestFlashBlocking", option1:="BlueCore", wait:=False)
+            Threading.Thread.Sleep(1000)
+            Assert.False(PlanRunner.CloseWindow().IsAlive)
+        Finally
+            Environment.SetEnvironmentVariable("TF_SIM_PROGRAM_MS", Nothing)
+        End Try
+    End Sub
+
 End Class

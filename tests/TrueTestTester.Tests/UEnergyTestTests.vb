@@ -33,12 +33,16 @@ Public Class UEnergyTestTests
             IO.File.SetAttributes(IO.Path.Combine(folder, IO.Path.GetFileName(f)), IO.FileAttributes.Normal)
         Next
         IO.File.WriteAllText(IO.Path.Combine(folder, "special_csdb.xml"), "<csdb><key name=""x""")
-        IO.File.WriteAllText(IO.Path.Combine(folder, "read3.keyr"), "bdaddr = 0x0000 0x5B00 0x0002" & vbLf & "crystal_ftrim = 0x0021" & vbLf)
         Try
             ' A merged key that does not match fails the merge plan, whatever the later reads give.
-            Dim log As String = PlanRunner.RunPlan("uEnergyTest", "CsKeysMerge", testFiles:=folder)
-            PlanRunner.AssertPlan(log, "CsKeysMerge", False, 1)
-            Assert.Contains("ERROR: Explicit set to default in keyr file did not merge", log)
+            Dim log As String
+            For Each keyr As String() In {New String() {"0x0003", "0x0020", "ERROR: Value set in keyr file did not merge"},
+                                          New String() {"0x0002", "0x0021", "ERROR: Explicit set to default in keyr file did not merge"}}
+                IO.File.WriteAllText(IO.Path.Combine(folder, "read3.keyr"), "bdaddr = 0x0000 0x5B00 " & keyr(0) & vbLf & "crystal_ftrim = " & keyr(1) & vbLf)
+                log = PlanRunner.RunPlan("uEnergyTest", "CsKeysMerge", testFiles:=folder)
+                PlanRunner.AssertPlan(log, "CsKeysMerge", False, 1)
+                Assert.Contains(keyr(2), log)
+            Next
 
             IO.File.Delete(IO.Path.Combine(folder, "read2.keyr"))
             log = PlanRunner.RunPlan("uEnergyTest", "CsKeysKeyrFile", testFiles:=folder)

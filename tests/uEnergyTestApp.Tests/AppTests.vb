@@ -65,6 +65,19 @@ Public Class ConnectionTests
         Assert.Equal("CHIP_NVM SPI_FLASH APP_OFFSET 0 False", saved)
     End Sub
 
+    ''' <summary>
+    ''' Closing the test panel, as the window's closing does, releases the chip's handle (the
+    ''' stand-in refuses to close it again); Reconnect opens a new one.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosingThePanelReleasesTheChip()
+        Started()
+        Dim handle As IntPtr = OnUi(Function() Control().TestEngine.ConnHandle)
+        OnUiDo(Sub() Control().Close())
+        Assert.NotEqual(0, uEnergyTest.uetClose(handle))
+        Assert.Contains("ptest firmware loaded", Connect())
+    End Sub
+
 End Class
 
 Public Class TestPanelTests
