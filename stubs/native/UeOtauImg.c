@@ -1,4 +1,4 @@
-/* Stand-in for the native OTAU upgrade-image library (UeOtauImg.dll) that 003's UeOtauImgClr
+/* Stand-in for the native OTAU upgrade-image library (UeOtauImg.dll) that UeOtauImgClr
  * wraps. It keeps each image object in memory: the supported OTAU versions and their application
  * offsets, Initialise checking the version and the section offsets, AddSharedDataSection writing
  * the shared data section into the image, and the reason the last call failed. */

@@ -12,7 +12,7 @@ Friend Module PlanRunner
 
     Public ReadOnly RepoRoot As String = CType(GetType(PlanRunner).Assembly.GetCustomAttributes(GetType(AssemblyMetadataAttribute), False)(0), AssemblyMetadataAttribute).Value
 
-    Public ReadOnly TestFilesFolder As String = IO.Path.Combine(RepoRoot, "001_part", "devHost", "ProdTest", "TrueTestTester", "TestFiles")
+    Public ReadOnly TestFilesFolder As String = IO.Path.Combine(RepoRoot, "TrueTestTester", "devHost", "ProdTest", "TrueTestTester", "TestFiles")
 
     Public Function Form() As MainWindow
         If window Is Nothing Then
