@@ -12,8 +12,8 @@ Friend MustInherit Class Test
     ''' Both connections start with this default until SetConn replaces them. GetConn hands out a
     ''' new default for any target other than MASTER or SLAVE.
     ''' </summary>
-    Private masterConnType As TransportConfig = New TransportConfig(1, Nothing, Nothing)
-    Private slaveConnType As TransportConfig = New TransportConfig(1, Nothing, Nothing)
+    Private masterConn As TransportConfig = New TransportConfig(ConnType.NONE, Nothing, Nothing)
+    Private slaveConn As TransportConfig = New TransportConfig(ConnType.NONE, Nothing, Nothing)
     Private mTestFilesFolder As String
     Private numTestFailures As UInteger = 0
 
@@ -67,7 +67,7 @@ Friend MustInherit Class Test
     ''' The next three members are hooks that do nothing here; subclasses override the ones they
     ''' use.
     ''' </summary>
-    Public Overridable Sub TestBoundary(ByVal iteration As UInteger, ByVal numInterations As UInteger)
+    Public Overridable Sub TestBoundary(ByVal iteration As UInteger, ByVal numIterations As UInteger)
     End Sub
 
     Public Overridable Function GetSupportedNvmSizesInKbits() As List(Of UInteger)
@@ -86,8 +86,6 @@ Friend MustInherit Class Test
     End Function
 
     Protected Sub SetSpiStringArrays(ByRef ports As String, ByRef trans As String, ByVal size As UShort)
-        spiTransArray = New String(size) {}
-        spiPortsArray = New String(size) {}
         ' Split with a count returns at most size parts, and the last part keeps any remaining
         ' commas. "A,B,C" with size 2 gives {"A", "B,C"}, and size 0 gives an empty array.
         spiTransArray = trans.Split(New Char() {","c}, size)
@@ -187,22 +185,22 @@ Friend MustInherit Class Test
         numTestFailures += 1UI
     End Sub
 
-    Public Sub SetConn(ByVal target As ConnTarget, ByVal connType As TransportConfig)
+    Public Sub SetConn(ByVal target As ConnTarget, ByVal conn As TransportConfig)
         If target = ConnTarget.MASTER Then
-            masterConnType = connType
+            masterConn = conn
         ElseIf target = ConnTarget.SLAVE Then
-            slaveConnType = connType
+            slaveConn = conn
         End If
     End Sub
 
     Public Function GetConn(ByVal target As ConnTarget) As TransportConfig
         Dim conn As TransportConfig
         If target = ConnTarget.MASTER Then
-            conn = masterConnType
+            conn = masterConn
         ElseIf target = ConnTarget.SLAVE Then
-            conn = slaveConnType
+            conn = slaveConn
         Else
-            conn = New TransportConfig(1, Nothing, Nothing)
+            conn = New TransportConfig(ConnType.NONE, Nothing, Nothing)
         End If
         Return conn
     End Function

@@ -244,8 +244,8 @@ Class Test_TestFlash
     ''' For uEnergy this just means certain SPI Flash sizes.
     ''' </summary>
     ''' <param name="iteration">iteration number starting at 1</param>
-    ''' <param name="numInterations">Total number of iterations being tested on this chip type</param>
-    Public Overrides Sub TestBoundary(ByVal iteration As UInt32, ByVal numInterations As UInt32)
+    ''' <param name="numIterations">Total number of iterations being tested on this chip type</param>
+    Public Overrides Sub TestBoundary(ByVal iteration As UInt32, ByVal numIterations As UInt32)
         Dim ret As Integer
         Dim str_err As String
 
