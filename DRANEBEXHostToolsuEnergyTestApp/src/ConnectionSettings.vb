@@ -227,7 +227,7 @@ Public Class ConnectionSettings : Inherits Form : Implements ITransport
         ' it.
         If mPtestSettingsRegKeyPath Is Nothing Then
             'In case the file doesn't exist or is not as expected, default to the built-in version.
-            mPtestSettingsRegKeyPath = PTEST_SETTINGS_REG_KEY_PATH & "\" & 2UI.ToString() & "." & 4UI.ToString() & "." & 4UI.ToString() & "\"
+            mPtestSettingsRegKeyPath = PTEST_SETTINGS_REG_KEY_PATH & "\2.4.4\"
             Try
                 Using reader As StreamReader = File.OpenText(Application.StartupPath & "\" & INSTALL_VERSION_FILE_NAME)
                     Dim verFileLine As String = reader.ReadLine()
@@ -281,35 +281,35 @@ Public Class ConnectionSettings : Inherits Form : Implements ITransport
     Private Sub GetAvailableSpiPorts()
         Dim bufflen As UInt16 = 256
         Dim transports As UInt16
-        Dim transBuff As New StringBuilder(bufflen)
         Dim portBuff As New StringBuilder(bufflen)
+        Dim transBuff As New StringBuilder(bufflen)
         Dim iRet As Integer
 
         transports = 0
 
-        iRet = uEnergyTest.uetGetTransports(bufflen, transBuff, portBuff, transports)
+        iRet = uEnergyTest.uetGetTransports(bufflen, portBuff, transBuff, transports)
 
         ' After a failure the call is repeated once, with both buffers resized to the value
         ' bufflen holds after the first call.
         If iRet <> 0 AndAlso bufflen > 0 Then
-            transBuff.Capacity = bufflen
             portBuff.Capacity = bufflen
-            iRet = uEnergyTest.uetGetTransports(bufflen, transBuff, portBuff, transports)
+            transBuff.Capacity = bufflen
+            iRet = uEnergyTest.uetGetTransports(bufflen, portBuff, transBuff, transports)
         End If
 
         If iRet = 0 AndAlso transports > 0 Then
             ' Split is capped at transports entries, so any extra commas stay in the last element,
             ' e.g. "a,b,c" with 2 gives {"a", "b,c"}.
-            Dim transports_strs() As String = transBuff.ToString().Split(New Char() {","c}, transports, _
-                        StringSplitOptions.RemoveEmptyEntries)
             Dim ports_strs() As String = portBuff.ToString().Split(New Char() {","c}, transports, _
+                        StringSplitOptions.RemoveEmptyEntries)
+            Dim trans_strs() As String = transBuff.ToString().Split(New Char() {","c}, transports, _
                         StringSplitOptions.RemoveEmptyEntries)
 
             With mSPIPorts
                 .Clear()
                 For idx As Integer = 0 To transports - 1
                     ' Add throws ArgumentException if two transports report the same name.
-                    .Add(transports_strs(idx), ports_strs(idx))
+                    .Add(ports_strs(idx), trans_strs(idx))
                 Next
             End With
         End If

@@ -118,8 +118,8 @@ Public Class CarrierWaveTest
 
         ' Parameters are read back by index in PerformTest, so the order of these Add calls
         ' fixes what index 0 and 1 mean.
-        Parameters.Add(New TestParameter("Channel (0-39)", CLng(DEFAULT_RF_CHANNEL), TestParameter.eDataType.UINT16))
-        Parameters.Add(New TestParameter("Freq. Override (MHz)", CLng(DEFAULT_FREQUENCY_MHZ), TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Channel (0-39)", DEFAULT_RF_CHANNEL, TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Freq. Override (MHz)", DEFAULT_FREQUENCY_MHZ, TestParameter.eDataType.UINT16))
     End Sub
 
     Public Overrides Function PerformTest() As Integer
@@ -167,9 +167,9 @@ Public Class TransmitPktTest
     Public Sub New()
         MyBase.New(PKT_TX_TEST_NAME)
 
-        Parameters.Add(New TestParameter("Channel (0-39)", CLng(DEFAULT_RF_CHANNEL), TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Channel (0-39)", DEFAULT_RF_CHANNEL, TestParameter.eDataType.UINT16))
         ' The default of 37 is the top of the labelled length range.
-        Parameters.Add(New TestParameter("Pkt. Length (0-37)", CLng(37), TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Pkt. Length (0-37)", 37, TestParameter.eDataType.UINT16))
         Parameters.Add(New TestParameter("Payload Type (0-7)", 0, TestParameter.eDataType.UINT16))
         Parameters.Add(New TestParameter("Num. Pkts. (0-65535)", 0, TestParameter.eDataType.UINT16))
         mIsContinuousEnabled = False
@@ -237,7 +237,7 @@ Public Class ReceiveTest
     Public Sub New()
         MyBase.New(RX_TEST_NAME)
 
-        Parameters.Add(New TestParameter("Channel (0-39)", CLng(DEFAULT_RF_CHANNEL), TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Channel (0-39)", DEFAULT_RF_CHANNEL, TestParameter.eDataType.UINT16))
     End Sub
 
     Public Overrides Function PerformTest() As Integer
@@ -295,9 +295,9 @@ Public Class SetPioTest
 
     Public Sub New()
         MyBase.New("PIO SET")
-        Parameters.Add(New TestParameter("Mask", CLng(-4096), TestParameter.eDataType.HEX32))
-        Parameters.Add(New TestParameter("Direction", CLng(-4096), TestParameter.eDataType.HEX32))
-        Parameters.Add(New TestParameter("State", CLng(-1), TestParameter.eDataType.HEX32))
+        Parameters.Add(New TestParameter("Mask", -4096, TestParameter.eDataType.HEX32))
+        Parameters.Add(New TestParameter("Direction", -4096, TestParameter.eDataType.HEX32))
+        Parameters.Add(New TestParameter("State", -1, TestParameter.eDataType.HEX32))
     End Sub
 
     Public Overrides Function PerformTest() As Integer
@@ -361,14 +361,9 @@ Public Class SetAioTest
     End Function
 
     Public Overrides Function PerformTest() As Integer
-
-        Dim retVal As Integer
-
-        retVal = uEnergyTest.uetAioSet(TestEngine.ConnHandle, _
-                                       CType(Parameters(0).Value, Byte), _
-                                       CType(Parameters(1).Value, UInt16))
-        Return retVal
-
+        Return uEnergyTest.uetAioSet(TestEngine.ConnHandle, _
+                                     CType(Parameters(0).Value, Byte), _
+                                     CType(Parameters(1).Value, UInt16))
     End Function
 
 End Class
@@ -407,10 +402,10 @@ Public Class SetLedTest
 
     Public Sub New()
         MyBase.New("LED SET")
-        Parameters.Add(New TestParameter("Mask", CLng(-1), TestParameter.eDataType.HEX32))
-        Parameters.Add(New TestParameter("Mode", CLng(1), TestParameter.eDataType.UINT16))
-        Parameters.Add(New TestParameter("Interval (ms)", CLng(250), TestParameter.eDataType.UINT16))
-        Parameters.Add(New TestParameter("Brightness (%)", CLng(100), TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Mask", -1, TestParameter.eDataType.HEX32))
+        Parameters.Add(New TestParameter("Mode", 1, TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Interval (ms)", 250, TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Brightness (%)", 100, TestParameter.eDataType.UINT16))
     End Sub
 
     Public Overrides Function PerformTest() As Integer
@@ -427,10 +422,10 @@ Public Class UartLbTest
 
     Public Sub New()
         MyBase.New("UART LOOPBACK")
-        Parameters.Add(New TestParameter("Port Number", CLng(1), TestParameter.eDataType.UINT16))
+        Parameters.Add(New TestParameter("Port Number", 1, TestParameter.eDataType.UINT16))
         Dim baud As Long() = {2400, 9600, 19200, 38400, 57600, 115200, 230400, 460800, 921600, 1382400, 1843200, 2764800, 3686400, 5529600}
         ' The default 38400 is one of the offered rates above.
-        Parameters.Add(New TestParameter("Baud Rate", CLng(38400), TestParameter.eDataType.UINT32, baud))
+        Parameters.Add(New TestParameter("Baud Rate", 38400, TestParameter.eDataType.UINT32, baud))
     End Sub
 
     ''' <summary>

@@ -3,8 +3,6 @@ Imports System.ComponentModel
 
 Imports DRANEBEX.HostTools.Common.Util
 
-Imports UeOtauImgClr
-
 Public Class Testdialog
 
 	Private Declare Function GetSystemMenu Lib "user32" (ByVal hwnd As Integer, ByVal bRevert As Boolean) As Integer

@@ -72,7 +72,7 @@ Public Class UetEngine
                     mReporter.Report(IReporter.ReportWindows.General, "ERROR: Connection failed")
                 Else
                     mReporter.Report(IReporter.ReportWindows.General,
-                                     String.Format("ERROR: Connection failed ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                                     String.Format("ERROR: Connection failed ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
                     CloseConnectionHandle()
                 End If
 
@@ -164,7 +164,7 @@ Public Class UetEngine
                 result = uetCsCacheOtauApp(mConnHandle, ConnectionSettings.OtauDranebexVersion, 0)
             End If
             If result <> 0 Then
-                mReporter.Report(IReporter.ReportWindows.General, String.Format("ERROR: Failed to set OTAU App CS ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                mReporter.Report(IReporter.ReportWindows.General, String.Format("ERROR: Failed to set OTAU App CS ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
             ElseIf Not ConnectionSettings.OtauAppCsOption = ConnectionSettings.OtauAppCsOption_t.DISABLED Then
                 mReporter.Report(IReporter.ReportWindows.General, String.Format("  Using OTAU App CS"))
             End If
@@ -178,14 +178,14 @@ Public Class UetEngine
                     uetCsCacheReadFromChip(mConnHandle, ConnectionSettings.DeviceNvmType, 1)
                 If result <> 0 Then
                     mReporter.Report(IReporter.ReportWindows.General,
-                                     String.Format("ERROR: CS Read from chip failed ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                                     String.Format("ERROR: CS Read from chip failed ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
                 End If
             ElseIf ConnectionSettings.DeviceConfigSource = ConnectionSettings.CsSource_t.FILE Then
                 result =
                     uetCsCacheReadFromFile(mConnHandle, ConnectionSettings.CsSourceFile)
                 If result <> 0 Then
                     mReporter.Report(IReporter.ReportWindows.General,
-                                     String.Format("ERROR: CS Read from file failed ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                                     String.Format("ERROR: CS Read from file failed ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
                 End If
             End If
         End If
@@ -199,7 +199,7 @@ Public Class UetEngine
             If result = 0 Then
                 mReporter.Report(IReporter.ReportWindows.General, String.Format("  CS Source Version ID = {0} (0x{0:X4})", csSrcVersionId))
             Else
-                mReporter.Report(IReporter.ReportWindows.General, String.Format("ERROR: Failed to read CS Source version ID ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                mReporter.Report(IReporter.ReportWindows.General, String.Format("ERROR: Failed to read CS Source version ID ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
             End If
         End If
 
@@ -218,7 +218,7 @@ Public Class UetEngine
         Else
             erroneous = True
             mReporter.Report(IReporter.ReportWindows.General,
-                             String.Format("ERROR: Failed to read firmware build ID ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                             String.Format("ERROR: Failed to read firmware build ID ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
         End If
         Dim buildInfo As StringBuilder = New StringBuilder
         result = GetPtBuildInfo(buildInfo, ptestFileName)
@@ -229,7 +229,7 @@ Public Class UetEngine
         Else
             erroneous = True
             mReporter.Report(IReporter.ReportWindows.General,
-                             String.Format("ERROR: Failed to read firmware build info ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                             String.Format("ERROR: Failed to read firmware build info ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
         End If
         Dim csVersionId As UInt16
         result = uetGetPtFwCsVersion(mConnHandle, ptestFileName, csVersionId)
@@ -239,7 +239,7 @@ Public Class UetEngine
         Else
             erroneous = True
             mReporter.Report(IReporter.ReportWindows.General,
-                             String.Format("ERROR: Failed to read CS version ID ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                             String.Format("ERROR: Failed to read CS version ID ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
         End If
         ' Nothing means the loaded firmware is queried. The API version is therefore read, and
         ' mFirmwareApiVersion updated, only after a successful load.
@@ -251,7 +251,7 @@ Public Class UetEngine
             Else
                 erroneous = True
                 mReporter.Report(IReporter.ReportWindows.General,
-                                 String.Format("ERROR: Failed to read firmware API version ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                                 String.Format("ERROR: Failed to read firmware API version ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
             End If
         End If
         If erroneous Then
@@ -260,7 +260,7 @@ Public Class UetEngine
         Return result
     End Function
 
-    Public Function [LoadPtFirmware](Optional useResetMode As Boolean = False) As Integer
+    Public Function LoadPtFirmware(Optional useResetMode As Boolean = False) As Integer
         Dim result As Integer = 0
         ' First, identify the chip type
         Dim buildInfo As New StringBuilder
@@ -268,18 +268,18 @@ Public Class UetEngine
         If result = 0 Then
             ' The build info must hold at least CHIP_SHORT_NAME_LEN characters;
             ' StringBuilder.ToString throws otherwise.
-            Dim b1 = buildInfo.ToString(0, CHIP_SHORT_NAME_LEN)
-            If Not mChipShortNameToPart.ContainsKey(b1) Then
+            Dim chipShortName As String = buildInfo.ToString(0, CHIP_SHORT_NAME_LEN)
+            If Not mChipShortNameToPart.ContainsKey(chipShortName) Then
                 mReporter.Report(IReporter.ReportWindows.General,
-                                 String.Format("ERROR: ptest firmware build information indicates unsupported target type ({0})", b1))
+                                 String.Format("ERROR: ptest firmware build information indicates unsupported target type ({0})", chipShortName))
                 result = -1
             Else
-                Dim b2 As String = mChipShortNameToPart(b1)
+                Dim firmwareChipName As String = mChipShortNameToPart(chipShortName)
                 ' ChipName is set only by GetChipVersion, which ConfigureDevice calls before
                 ' the first load.
-                If Not b2 = ChipName Then
+                If Not firmwareChipName = ChipName Then
                     Dim msg As String = String.Format("Warning: ptest firmware is for {0}, detected chip is {1}.",
-                                                      b2, ChipName)
+                                                      firmwareChipName, ChipName)
                     Dim resp As DialogResult = MessageBox.Show(msg + " Continue?", "Warning",
                                                                MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                     mReporter.Report(IReporter.ReportWindows.General, msg)
@@ -290,7 +290,7 @@ Public Class UetEngine
             End If
         Else
             mReporter.Report(IReporter.ReportWindows.General,
-                             String.Format("ERROR: Failed to read firmware information ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                             String.Format("ERROR: Failed to read firmware information ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
         End If
         Dim rtsWakeup As Byte
         If result = 0 Then
@@ -315,7 +315,7 @@ Public Class UetEngine
             result = uetLoadPtFirmware(mConnHandle, ConnectionSettings.PtestFirmwareFile, rtsWakeup)
             If result <> 0 Then
                 mReporter.Report(IReporter.ReportWindows.General,
-                                 String.Format("ERROR: Firmware load failed ({0})", [Marshal].PtrToStringAnsi(uetGetLastError(mConnHandle))))
+                                 String.Format("ERROR: Firmware load failed ({0})", Marshal.PtrToStringAnsi(uetGetLastError(mConnHandle))))
                 ' The load error stays the result. The file's version details are shown only
                 ' as a diagnostic, and their outcome is ignored.
                 If File.Exists(ConnectionSettings.PtestFirmwareFile) Then

@@ -57,7 +57,7 @@ Public Class uEnergyTestControl
         Set(ByVal value As ConnectionSettings)
             ' The engine gets the settings before the base class, so both hold the same object.
             TestEngine.Transport = value
-            MyBase.Transport = DirectCast(value, ITransport)
+            MyBase.Transport = value
         End Set
     End Property
 
@@ -102,13 +102,10 @@ Public Class uEnergyTestControl
     End Function
 
     Protected Overrides Function IsTestValid(theTest As TestBase) As Boolean
-        Dim valid As Boolean = theTest.GetExecuteValidity()
-
-        Return valid
+        Return theTest.GetExecuteValidity()
     End Function
     Protected Overrides Function ReportTestValidity(theTest As TestBase) As Boolean
-        Dim valid As Boolean = theTest.GetExecuteValidity()
-        Return valid
+        Return theTest.GetExecuteValidity()
     End Function
 
     ' =========================================================================
@@ -186,7 +183,7 @@ Public Class uEnergyTestControl
         DoReconnect()
     End Sub
 
-    Private Sub uEnergyTestControl1_ConnectionSuccess(sender As Object, e As EventArgs) Handles Me.ConnectionSuccess
+    Private Sub uEnergyTestControl_ConnectionSuccess(sender As Object, e As EventArgs) Handles Me.ConnectionSuccess
         If Transport.TesterIfEnabled Then
             Report(IReporter.ReportWindows.Test, "*** TESTER INTERFACE ENABLED ***")
             If Transport.TesterIfProtocol = UetTesterInterface.UartProtocol.TWO_WIRE Then
