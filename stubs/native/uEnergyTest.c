@@ -257,13 +257,13 @@ static img_t *cache_img(uet_t *h)
     if (!h->img) h->img = malloc(sizeof(img_t));
     return h->img;
 }
-/* loads a .keyr/.xuv/.img into tmp structures; returns 1 keyr, 2 image, 0 failure (error set) */
+/* loads a .keyr/.xuv/.img into tmp structures; returns C_KEYR, C_IMAGE, 0 failure (error set) */
 static int load_any(uet_t *h, const char *path, img_t *im, uint16_t kv[][MAXLEN], uint8_t *kp, int *ver)
 {
-    if (hasext(path, "keyr")) return load_keyr(h, path, kv, kp, ver) ? 1 : seterr(h, 0, "Cannot read key file %s", path);
+    if (hasext(path, "keyr")) return load_keyr(h, path, kv, kp, ver) ? C_KEYR : seterr(h, 0, "Cannot read key file %s", path);
     if (!hasext(path, "xuv") && !hasext(path, "img")) return seterr(h, 0, "Unsupported file type %s", path);
     if (!load_image(path, hasext(path, "img"), im)) return seterr(h, 0, "Cannot read image file %s", path);
-    return active(h, im) >= 0 || first_sec(im) >= 0 ? 2 : seterr(h, 0, "No CS section in %s", path);
+    return active(h, im) >= 0 || first_sec(im) >= 0 ? C_IMAGE : seterr(h, 0, "No CS section in %s", path);
 }
 
 /* ---------- open / info ---------- */
@@ -355,7 +355,7 @@ int uetCsCacheReadFromFile(void *hh, const char *file)
     char path[1024]; int ver, t;
     ENTER
     if (!(t = load_any(h, fixpath(file, path), &im, kv, kp, &ver))) { rc = -40; goto out; }
-    if (t == 1) { memcpy(h->kv, kv, sizeof kv); memcpy(h->kp, kp, sizeof kp); h->kver = ver; h->ctype = C_KEYR; }
+    if (t == C_KEYR) { memcpy(h->kv, kv, sizeof kv); memcpy(h->kp, kp, sizeof kp); h->kver = ver; h->ctype = C_KEYR; }
     else { memcpy(cache_img(h), &im, sizeof im); h->ctype = C_IMAGE; h->csonly = 0; }
     LEAVE
 }
@@ -427,7 +427,7 @@ int uetCsCacheFileMerge(void *hh, const char *file, uint8_t type)
     if (h->ctype == C_EMPTY) FAIL(-6, "CS cache is empty");
     if (!(t = load_any(h, fixpath(file, path), &im, kv, kp, &ver))) { rc = -40; goto out; }
     if (type == 0) {   /* the keys the file sets overwrite the cache's */
-        if (t == 2) keys_io(h, &im, first_sec(&im), kv, kp, 0);
+        if (t == C_IMAGE) keys_io(h, &im, first_sec(&im), kv, kp, 0);
         if (h->ctype == C_KEYR)
             for (int k = 0; k < h->nkeys; k++) { if (kp[k]) { memcpy(h->kv[k], kv[k], sizeof kv[k]); h->kp[k] = 1; } }
         else if ((s = active(h, h->img)) < 0) FAIL(-40, "No CS section in the cache");
