@@ -51,12 +51,12 @@ Friend Class Test_HidDfu
         '    TestPlan_X() As Integer", where X is a unique identifier
         ' 3) Assign testplan function to delegate - TestPlanFunc
 
-        AddTestPlan("Versions", AddressOf TestPlan_Versions, 1, 1, "This tests version related functions.")
+        AddTestPlan("Versions", AddressOf TestPlan_Versions, ConnType.NONE, ConnType.NONE, "This tests version related functions.")
 
         AddTestPlan("ConnectDisconnect", _
                     AddressOf TestPlan_ConnectDisconnect, _
-                    1, _
-                    1, _
+                    ConnType.NONE, _
+                    ConnType.NONE, _
                     "This tests connection and disconnection functions using Gordon/Elvis " & _
                      "hardware and firmware as mentioned in TOOL-240. " & vbCrLf & _
                      "The device must be in DFU mode prior to testing (""btcli USB"", " & _
@@ -65,8 +65,8 @@ Friend Class Test_HidDfu
 
         AddTestPlan("BackupUpgrade", _
                     AddressOf TestPlan_BackupUpgrade, _
-                    1, _
-                    1, _
+                    ConnType.NONE, _
+                    ConnType.NONE, _
                     "This tests backup and upgrade functions using Gordon/Elvis " & _
                      "hardware and firmware as mentioned in TOOL-240. " & vbCrLf & _
                      "The device must be in DFU mode prior to testing (""btcli USB"", " & _
@@ -76,8 +76,8 @@ Friend Class Test_HidDfu
 
         AddTestPlan("SendCommand", _
                     AddressOf TestPlan_SendCommand, _
-                    1, _
-                    1, _
+                    ConnType.NONE, _
+                    ConnType.NONE, _
                     "This tests sending custom commands using Gordon hardware." & vbCrLf & _
                      "The firmware attached to B-135239 must be running (and device reset) " & _
                      "prior to running this test.")

@@ -52,45 +52,45 @@ Friend Class Test_TestE2
         nvmSupportedSizesKbits.Add(512)
         nvmSupportedSizesKbits.Add(1024)
 
-        AddTestPlan("TestVersion", AddressOf TestVersion, 1, 1, "This tests the version function of the TestE2 library.")
-        AddTestPlan("TestHeader", AddressOf TestHeader, 16, 1, _
+        AddTestPlan("TestVersion", AddressOf TestVersion, ConnType.NONE, ConnType.NONE, "This tests the version function of the TestE2 library.")
+        AddTestPlan("TestHeader", AddressOf TestHeader, ConnType.SPIBLE, ConnType.NONE, _
             "This tests writing a header to an EEPROM device." & vbNewLine & _
             "The test zero's all locations, then writes the BlueCore header")
-        AddTestPlan("TestHeaderAllFs", AddressOf TestHeaderAllFs, 16, 1, _
+        AddTestPlan("TestHeaderAllFs", AddressOf TestHeaderAllFs, ConnType.SPIBLE, ConnType.NONE, _
             "This tests that the EEPROM header gets written correctly when the contents of the " & vbNewLine & _
             "EEPROM are all 0xff. " & vbNewLine & _
             "The test writes 0xff to all locations, then writes the BlueCore header")
-        AddTestPlan("TestNonBlocking", AddressOf TestNonBlocking, 16, 1, _
+        AddTestPlan("TestNonBlocking", AddressOf TestNonBlocking, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the functions of the TestE2 library in non-blocking mode.")
-        AddTestPlan("TestBlocking", AddressOf TestBlocking, 16, 1, _
+        AddTestPlan("TestBlocking", AddressOf TestBlocking, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the functions of the TestE2 library in blocking mode.")
-        AddTestPlan("TestMSpiBlocking", AddressOf TestMSpiBlocking, 16, 1, _
+        AddTestPlan("TestMSpiBlocking", AddressOf TestMSpiBlocking, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the functions of the TestE2 library in blocking mode " & vbNewLine & _
             "using a device connected via a multi-spi (gang programmer), position 1 (zero indexed).")
-        AddTestPlan("TestGangBlocking", AddressOf TestGangBlocking, 16, 1, _
+        AddTestPlan("TestGangBlocking", AddressOf TestGangBlocking, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the broadcast write function of the TestE2 library in blocking mode " & vbNewLine & _
             "using two identical devices connected via a multi-spi (gang programmer), positions 0 and 1.")
-        AddTestPlan("TestGangBlockingAuto", AddressOf TestGangBlockingAuto, 16, 1, _
+        AddTestPlan("TestGangBlockingAuto", AddressOf TestGangBlockingAuto, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the broadcast write function of the TestE2 library in blocking mode " & vbNewLine & _
             "while in Auto-detect mode using two identical devices connected via a multi-spi (gang programmer), " & vbNewLine & _
             "positions 0 and 1.")
-        AddTestPlan("TestGangBlockingPartialFailure", AddressOf TestGangBlockingPartialFailure, 16, 1, _
+        AddTestPlan("TestGangBlockingPartialFailure", AddressOf TestGangBlockingPartialFailure, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the broadcast write function of the TestE2 library in blocking mode " & vbNewLine & _
             "when one of the devices specified is not connected. The setup consists of one device " & vbNewLine & _
             "connected via a multi-spi (gang programmer), in position 0.")
-        AddTestPlan("TestSpiTransSelect", AddressOf TestSpiTransSelect, 16, 1, _
+        AddTestPlan("TestSpiTransSelect", AddressOf TestSpiTransSelect, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the TestE2 functions used to get a list of available SPI transports, " & vbNewLine & _
             "and open a session to the device using the transport option strings provided.")
-        AddTestPlan("TestE2NotOpened", AddressOf TestE2NotOpened, 16, 1, _
+        AddTestPlan("TestE2NotOpened", AddressOf TestE2NotOpened, ConnType.SPIBLE, ConnType.NONE, _
             "This tests that there is no crash, and an appropriate error message if EEPROM " & vbNewLine & _
             "operations are attempted without first called te2Open / te2OpenTrans.")
-        AddTestPlan("TestE2AlternatePIOs(standard)", AddressOf TestE2AlternatePiosStd, 16, 1, _
+        AddTestPlan("TestE2AlternatePIOs(standard)", AddressOf TestE2AlternatePiosStd, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the selecting of alternative PIOs for the EEPROM I2C lines." & vbCrLf & _
             "This should pass for boards that use the standard connections of SDA = PIO 7, SCL = PIO 6, WP = PIO 8 or WP is hardwire enabled.")
-        AddTestPlan("TestE2AlternatePIOs(Gemini: SCL=3 and SDA=4)", AddressOf TestE2AlternatePios3And4, 16, 1, _
+        AddTestPlan("TestE2AlternatePIOs(Gemini: SCL=3 and SDA=4)", AddressOf TestE2AlternatePios3And4, ConnType.SPIBLE, ConnType.NONE, _
             "This tests the selecting of alternative PIOs for the EEPROM I2C lines." & vbCrLf & _
             "This should pass for (Gemini) boards that use the alternate connections of SDA = PIO 4, SCL = PIO 3, WP = PIO 8 or WP is hardwire enabled.")
-        AddTestPlan("TestE2SpiUnlock", AddressOf TestE2SpiUnlock, 16, 1, _
+        AddTestPlan("TestE2SpiUnlock", AddressOf TestE2SpiUnlock, ConnType.SPIBLE, ConnType.NONE, _
                     "This test requires a locked device supporting temporary (not persisting across resets) SPI locking (e.g. Vultan)." & vbCrLf & _
                     "This tests the interface for opening TestE2 with a lockable chip." & vbCrLf & _
                     "Note: the test requires the user to supply the appropriate SPI-unlock key via the GUI.")

@@ -23,7 +23,7 @@ Friend Class Test_TestEngine
     End Sub
 
     Public Sub New()
-        AddTestPlan("TestVersion", AddressOf TestVersion, 1, 1, "This tests the version function of the TestEngine library.")
+        AddTestPlan("TestVersion", AddressOf TestVersion, ConnType.NONE, ConnType.NONE, "This tests the version function of the TestEngine library.")
     End Sub
 
     'override because SPI ports are not used for this interface

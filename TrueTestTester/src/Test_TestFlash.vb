@@ -63,177 +63,177 @@ Class Test_TestFlash
         nvmSupportedSizesKbits.Add(1024UI)
         nvmSupportedSizesKbits.Add(4096UI)
 
-        AddTestPlan("TestFlashVersion", AddressOf TestTFVersion, 1, 1, _
+        AddTestPlan("TestFlashVersion", AddressOf TestTFVersion, ConnType.NONE, ConnType.NONE, _
                     "This tests the version function of the TestFlash library.")
-        AddTestPlan("TestFlashEraseStandard", AddressOf TestFlashEraseStandard, 16, 1, _
+        AddTestPlan("TestFlashEraseStandard", AddressOf TestFlashEraseStandard, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flash erase function of the TestFlash library." & vbCrLf & _
                     "You should note that it will erase the firmware of the attached device." & vbCrLf & _
                     "The flash should be checked with BlueFlash after running this test.")
-        AddTestPlan("TestFlashEraseSpiFlash", AddressOf TestFlashEraseSpiFlash, 16, 1, _
+        AddTestPlan("TestFlashEraseSpiFlash", AddressOf TestFlashEraseSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flash erase function of the TestFlash library." & vbCrLf & _
                     "You should note that it will erase the SPI flash of the attached device." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashEraseSpiFlashAltPios", AddressOf TestFlashEraseSpiFlashAltPios, 16, 1, _
+        AddTestPlan("TestFlashEraseSpiFlashAltPios", AddressOf TestFlashEraseSpiFlashAltPios, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flash erase function of the TestFlash library." & vbCrLf & _
                     "You should note that it will erase the SPI flash of the attached device." & vbCrLf & _
                     "Alternative PIOs will be used for this test (SLCK = " & CStr(ALT_SPIF_PIO_SCLK) & _
                     ", MISO = " & CStr(ALT_SPIF_PIO_MISO) & ")." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashEraseSqifFlash", AddressOf TestFlashEraseSqifFlash, 16, 1, _
+        AddTestPlan("TestFlashEraseSqifFlash", AddressOf TestFlashEraseSqifFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flash erase function of the TestFlash library." & vbCrLf & _
                     "You should note that it will erase the SQIF flash of the attached device." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashBlocking", AddressOf TestFlashBlock, 16, 1, _
+        AddTestPlan("TestFlashBlocking", AddressOf TestFlashBlock, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flash writing function of the TestFlash library in blocking mode." & vbCrLf & _
                     "Requires a BC4-EXT or uEnergy device." & vbCrLf & _
                     "TestFlashEraseStandard (TestFlashEraseSpiFlash in the case of uEnergy) should be executed before this test." & vbCrLf & _
                     "You should note that it will overwrite the firmware of the attached device." & vbCrLf & _
                     "The flash should be checked with BlueFlash / nvscmd after running this test.")
-        AddTestPlan("TestFlashNonBlockingStandard", AddressOf TestFlashSpawnStandard, 16, 1, _
+        AddTestPlan("TestFlashNonBlockingStandard", AddressOf TestFlashSpawnStandard, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flash writing function of the TestFlash library in non-blocking mode." & vbCrLf & _
                     "Requires a BC4-EXT. Execute TestFlashEraseStandard before this test if confirming afterwards." & vbCrLf & _
                     "You should note that it will overwrite the firmware of the attached device." & vbCrLf & _
                     "The flash should be checked with BlueFlash after running this test.")
-        AddTestPlan("TestFlashNonBlockingSpiFlash", AddressOf TestFlashSpawnSpiFlash, 16, 1, _
+        AddTestPlan("TestFlashNonBlockingSpiFlash", AddressOf TestFlashSpawnSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the SPI flash writing function of the TestFlash library in non-blocking mode." & vbCrLf & _
                     "Requires a Dale (or other BlueCore chip) with SPI Flash, or a uEnergy device." & vbCrLf & _
                     "Execute TestFlashEraseSpiFlash before this test if confirming afterwards." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashNonBlockingSpiFlashAltPios", AddressOf TestFlashSpawnSpiFlashAltPios, 16, 1, _
+        AddTestPlan("TestFlashNonBlockingSpiFlashAltPios", AddressOf TestFlashSpawnSpiFlashAltPios, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the SPI flash writing function of the TestFlash library in non-blocking mode." & vbCrLf & _
                     "Requires a uEnergy device." & vbCrLf & _
                     "Execute TestFlashEraseSpiFlash before this test if confirming afterwards." & vbCrLf & _
                     "Alternative PIOs will be used for this test (SLCK = " & CStr(ALT_SPIF_PIO_SCLK) & _
                     ", MISO = " & CStr(ALT_SPIF_PIO_MISO) & ")." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashNonBlockingSqifFlash", AddressOf TestFlashSpawnSqifFlash, 16, 1, _
+        AddTestPlan("TestFlashNonBlockingSqifFlash", AddressOf TestFlashSpawnSqifFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the SQIF flash writing function of the TestFlash library in non-blocking mode." & vbCrLf & _
                     "Requires a Gordon (or other chip) with SQIF Flash. Execute TestFlashEraseSqifFlash before this test if confirming afterwards." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashGangErase", AddressOf TestFlashGangErase, 16, 1, "This tests the flash erase function of the TestFlash library over a gang programmer.")
-        AddTestPlan("TestFlashGangBlock", AddressOf TestFlashGangBlock, 16, 1, _
+        AddTestPlan("TestFlashGangErase", AddressOf TestFlashGangErase, ConnType.SPIBLE, ConnType.NONE, "This tests the flash erase function of the TestFlash library over a gang programmer.")
+        AddTestPlan("TestFlashGangBlock", AddressOf TestFlashGangBlock, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests flash programming over a multi-spi connection in blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _
                     "TestFlashGangErase should be executed before this test." & vbCrLf & _
                     "Requires two BC4-EXT or uEnergy devices connected to positions 0 & 1 on a gang programmer ." & vbCrLf & _
                     "You should note that it will overwrite the firmware of the attached devices." & vbCrLf & _
                     "The flash should be checked with BlueFlash / nvscmd after running this test.")
-        AddTestPlan("TestFlashGangSpawn", AddressOf TestFlashGangSpawn, 16, 1, _
+        AddTestPlan("TestFlashGangSpawn", AddressOf TestFlashGangSpawn, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests flash programming over a multi-spi connection in non-blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _
                     "TestFlashGangErase should be executed before this test." & vbCrLf & _
                     "Requires two BC4-EXT or uEnergy devices connected to positions 0 & 1 on a gang programmer ." & vbCrLf & _
                     "You should note that it will overwrite the firmware of the attached devices." & vbCrLf & _
                     "The flash should be checked with BlueFlash / nvscmd after running this test.")
-        AddTestPlan("TestFlashGangBlockAuto", AddressOf TestFlashGangBlockAuto, 16, 1, _
+        AddTestPlan("TestFlashGangBlockAuto", AddressOf TestFlashGangBlockAuto, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests flash programming over a multi-spi connection in blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _
                     "TestFlashGangErase should be executed before this test." & vbCrLf & _
                     "Requires two BC4-EXT or uEnergy devices connected to positions 0 & 1 on a gang programmer ." & vbCrLf & _
                     "You should note that it will overwrite the firmware of the attached devices." & vbCrLf & _
                     "The flash should be checked with BlueFlash / nvscmd after running this test.")
-        AddTestPlan("TestFlashGangSpawnAutoStandard", AddressOf TestFlashGangSpawnAutoStandard, 16, 1, _
+        AddTestPlan("TestFlashGangSpawnAutoStandard", AddressOf TestFlashGangSpawnAutoStandard, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests flash programming over a multi-spi connection in non-blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _
                     "TestFlashGangErase should be executed before this test." & vbCrLf & _
                     "Requires two BC4-EXT devices connected to positions 0 & 1 on a gang programmer." & vbCrLf & _
                     "You should note that it will overwrite the firmware of the attached devices." & vbCrLf & _
                     "The flash should be checked with BlueFlash after running this test.")
-        AddTestPlan("TestFlashGangSpawnAutoSpiFlash", AddressOf TestFlashGangSpawnAutoSpiFlash, 16, 1, _
+        AddTestPlan("TestFlashGangSpawnAutoSpiFlash", AddressOf TestFlashGangSpawnAutoSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests flash programming over a multi-spi connection in non-blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _
                     "TestFlashGangErase should be executed before this test." & vbCrLf & _
                     "Requires a Dale (or other BlueCore chip) with SPI Flash, or a uEnergy device with SPI flash, connected to positions 0 & 1 on a gang programmer." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestFlashGangSpawnAutoSqiFlash", AddressOf TestFlashGangSpawnAutoSqifFlash, 16, 1, _
+        AddTestPlan("TestFlashGangSpawnAutoSqiFlash", AddressOf TestFlashGangSpawnAutoSqifFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests flash programming over a multi-spi connection in non-blocking mode." & vbCrLf & _
                     "This test is set up to auto-detect devices and program all." & vbCrLf & _
                     "TestFlashGangErase should be executed before this test." & vbCrLf & _
                     "Requires two Gordon (or other chip) devices with SQIF flash connected to positions 0 & 1 on a gang programmer." & vbCrLf & _
                     "The flash should be checked with NvsCmd after running this test.")
-        AddTestPlan("TestPS", AddressOf TestPS, 16, 1, _
+        AddTestPlan("TestPS", AddressOf TestPS, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the persistent store functions of the TestFlash library." & vbCrLf & _
                     "It is only supported for LPT SPI")
-        AddTestPlan("TestXapStop", AddressOf TestXapStop, 16, 1, _
+        AddTestPlan("TestXapStop", AddressOf TestXapStop, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flStopProcessor function. " & vbCrLf & _
                     "Use BlueFlash to verify that the processor has stopped." & vbCrLf & _
                     "It requires a BlueCore / uEnergy device connected over a SPI interface")
-        AddTestPlan("TestXapStart", AddressOf TestXapStart, 16, 1, _
+        AddTestPlan("TestXapStart", AddressOf TestXapStart, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flStartProcessor function. " & vbCrLf & _
                     "Use BlueFlash to verify the processor has started." & vbCrLf & _
                     "It requires a BlueCore / uEnergy device connected over a SPI interface")
-        AddTestPlan("TestFlashSpiDetect", AddressOf TestFlashSpiDetect, 16, 1, _
+        AddTestPlan("TestFlashSpiDetect", AddressOf TestFlashSpiDetect, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flGetAvailableSpiPorts and flInitTrans functions." & vbCrLf & _
                     "It requires a BlueCore / uEnergy device connected over a SPI interface")
-        AddTestPlan("TestFlashFirmwareIds", AddressOf TestFlashFirmwareIds, 16, 1, _
+        AddTestPlan("TestFlashFirmwareIds", AddressOf TestFlashFirmwareIds, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flGetFirmwareIds function." & vbCrLf & _
                     "It requires a BlueCore device connected over a SPI interface." & vbCrLf & _
                     "The BlueCore device needs a valid firmware image to give a meaningful result.")
-        AddTestPlan("TestFlashVerifyStandard", AddressOf TestFlashVerifyStandard, 16, 1, _
+        AddTestPlan("TestFlashVerifyStandard", AddressOf TestFlashVerifyStandard, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flVerify function." & vbCrLf & _
                     "It requires a BC4-EXT device connected over a SPI interface." & vbCrLf & _
                     "Note that a full flash erase is performed as part of the test.")
-        AddTestPlan("TestFlashVerifySpiFlash", AddressOf TestFlashVerifySpiFlash, 16, 1, _
+        AddTestPlan("TestFlashVerifySpiFlash", AddressOf TestFlashVerifySpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flVerify function." & vbCrLf & _
                     "It requires a Dale (or other BlueCore chip), or uEnergy device connected over a SPI interface with a SPI flash." & vbCrLf & _
                     "Note that a full flash erase is performed as part of the test.")
-        AddTestPlan("TestFlashVerifySpiFlashAltPios", AddressOf TestFlashVerifySpiFlashAltPios, 16, 1, _
+        AddTestPlan("TestFlashVerifySpiFlashAltPios", AddressOf TestFlashVerifySpiFlashAltPios, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flVerify function." & vbCrLf & _
                     "It requires a uEnergy device connected over a SPI interface with a SPI flash." & vbCrLf & _
                     "Alternative PIOs will be used for this test (SLCK = " & CStr(ALT_SPIF_PIO_SCLK) & _
                     ", MISO = " & CStr(ALT_SPIF_PIO_MISO) & ")." & vbCrLf & _
                     "Note that a full flash erase is performed as part of the test.")
-        AddTestPlan("TestFlashVerifySqifFlash", AddressOf TestFlashVerifySqifFlash, 16, 1, _
+        AddTestPlan("TestFlashVerifySqifFlash", AddressOf TestFlashVerifySqifFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flVerify function." & vbCrLf & _
                     "It requires a Gordon (or other chip) device connected over a SPI interface with a SQIF flash." & vbCrLf & _
                     "Note that a full flash erase is performed as part of the test.")
-        AddTestPlan("TestFlashInfoStandard", AddressOf TestFlashInfoStandard, 16, 1, _
+        AddTestPlan("TestFlashInfoStandard", AddressOf TestFlashInfoStandard, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flGetFlashInfo function analysing standard flash." & vbCrLf & _
                     "It requires a BlueCore Flash device connected over a SPI interface.")
-        AddTestPlan("TestFlashInfoSpiFlash", AddressOf TestFlashInfoSpiFlash, 16, 1, _
+        AddTestPlan("TestFlashInfoSpiFlash", AddressOf TestFlashInfoSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flGetFlashInfo function analysing SPI flash." & vbCrLf & _
                     "It requires a BlueCore or uEnergy device (with SPI Flash) connected over a SPI interface.")
-        AddTestPlan("TestFlashInfoSpiFlashAltPios", AddressOf TestFlashInfoSpiFlashAltPios, 16, 1, _
+        AddTestPlan("TestFlashInfoSpiFlashAltPios", AddressOf TestFlashInfoSpiFlashAltPios, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flGetFlashInfo function analysing SPI flash." & vbCrLf & _
                     "Alternative PIOs will be used for this test (SLCK = " & CStr(ALT_SPIF_PIO_SCLK) & _
                     ", MISO = " & CStr(ALT_SPIF_PIO_MISO) & ")." & vbCrLf & _
                     "It requires a uEnergy device (with SPI Flash) connected over a SPI interface.")
-        AddTestPlan("TestFlashInfoSqifFlash", AddressOf TestFlashInfoSqifFlash, 16, 1, _
+        AddTestPlan("TestFlashInfoSqifFlash", AddressOf TestFlashInfoSqifFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the flGetFlashInfo function analysing SQIF flash." & vbCrLf & _
                     "It requires a BlueCore device (with SQIF Flash) connected over a SPI interface.")
-        AddTestPlan("TestFlashDualDevice", AddressOf TestFlashDualDevice, 16, 16, _
+        AddTestPlan("TestFlashDualDevice", AddressOf TestFlashDualDevice, ConnType.SPIBLE, ConnType.SPIBLE, _
                     "This tests running TestFlash on multiple devices." & vbCrLf & _
                     "It requires two BlueCore / uEnergy Flash devices connected over USB-SPI interfaces.")
-        AddTestPlan("TestFlashUnitTest", AddressOf TestFlashUnitTest, 16, 16, _
+        AddTestPlan("TestFlashUnitTest", AddressOf TestFlashUnitTest, ConnType.SPIBLE, ConnType.SPIBLE, _
                     "This test requires two BlueCore / uEnergy Flash devices connected over USB-SPI interfaces.")
-        AddTestPlan("TestFlashUnitTest_T1_10_BCDE", AddressOf TestFlashUnitTest_T1_10_Special, 1, 1, _
+        AddTestPlan("TestFlashUnitTest_T1_10_BCDE", AddressOf TestFlashUnitTest_T1_10_Special, ConnType.NONE, ConnType.NONE, _
                     "This tests boundary conditions to do with opening large numbers of devices." & vbCrLf & _
                     "It requires a special babelmap.txt mapping devices 0 to 31 to the same USB-SPI device." & vbCrLf & _
                     "Only one USB-SPI device should be connected to the machine." & vbCrLf & vbCrLf & _
                     "IMPORTANT: babelmap.txt should be renamed or deleted after running this test, otherwise it can" & vbCrLf & _
                     "cause problems with other tests.")
-        AddTestPlan("Flash16Devices", AddressOf Flash16Devices, 1, 1, _
+        AddTestPlan("Flash16Devices", AddressOf Flash16Devices, ConnType.NONE, ConnType.NONE, _
                     "This test is for performance comparison between multiple USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires 16 BlueCore / uEnergy Flash devices attached via USB-SPI devices.")
-        AddTestPlan("GangProgram16Devices", AddressOf GangProgram16Devices, 16, 1, _
+        AddTestPlan("GangProgram16Devices", AddressOf GangProgram16Devices, ConnType.SPIBLE, ConnType.NONE, _
                     "This test is for performance comparison between multiple USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires 16 BlueCore / uEnergy Flash Devices attached via a gang programmer.")
-        AddTestPlan("Flash1Device", AddressOf FlashOneDevice, 16, 1, _
+        AddTestPlan("Flash1Device", AddressOf FlashOneDevice, ConnType.SPIBLE, ConnType.NONE, _
                     "This test is for performance comparison between USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires a BlueCore / uEnergy Flash device attached via a USB-SPI device.")
-        AddTestPlan("GangProgram1Device", AddressOf GangProgramOneDevice, 16, 1, _
+        AddTestPlan("GangProgram1Device", AddressOf GangProgramOneDevice, ConnType.SPIBLE, ConnType.NONE, _
                     "This test is for performance comparison between USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires a single BlueCore / uEnergy Flash device attached via a gang programmer (position 0).")
-        AddTestPlan("Flash4Devices", AddressOf Flash4Devices, 1, 1, _
+        AddTestPlan("Flash4Devices", AddressOf Flash4Devices, ConnType.NONE, ConnType.NONE, _
                     "This test is for performance comparison between USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires 4 BlueCore / uEnergy Flash devices attached via USB-SPI interfaces.")
-        AddTestPlan("GangProgram4Devices", AddressOf GangProgram4Devices, 16, 1, _
+        AddTestPlan("GangProgram4Devices", AddressOf GangProgram4Devices, ConnType.SPIBLE, ConnType.NONE, _
                     "This test is for performance comparison between USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires 4 BlueCore / uEnergy Flash devices attached via a gang programmer (positions 0 - 3).")
-        AddTestPlan("GangProgram2DevicesSqif", AddressOf GangProgram2DevicesSqif, 16, 1, _
+        AddTestPlan("GangProgram2DevicesSqif", AddressOf GangProgram2DevicesSqif, ConnType.SPIBLE, ConnType.NONE, _
                     "This test is for performance comparison between USB-SPI devices and gang programmers." & vbCrLf & _
                     "It requires 2 BlueCore devices with SQIF attached via a gang programmer (positions 0 - 1).")
-        AddTestPlan("TestFlashSpiUnlockSqifUnitTest", AddressOf TestFlashSpiUnlockSqifUnitTest, 16, 1, _
+        AddTestPlan("TestFlashSpiUnlockSqifUnitTest", AddressOf TestFlashSpiUnlockSqifUnitTest, ConnType.SPIBLE, ConnType.NONE, _
                     "This test requires a locked device supporting temporary (not persisting across resets) SPI locking (e.g. Vultan)." & vbCrLf & _
                     "It tests the interface for opening TestEngine with a lockable chip." & vbCrLf & _
                     "Note: the test requires the user to supply the appropriate SPI-unlock key via the GUI.")

@@ -27,43 +27,43 @@ Partial Class Test_uEnergyTest
         nvmSupportedSizesKbits.Add(256UI)
         nvmSupportedSizesKbits.Add(512UI)
 
-        AddTestPlan("CsKeysEeprom", AddressOf TestPlan_CsKeysEeprom, 16, 1, _
+        AddTestPlan("CsKeysEeprom", AddressOf TestPlan_CsKeysEeprom, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the CS cache round trip through the EEPROM, then the error checking.")
-        AddTestPlan("CsKeysSpiFlash", AddressOf TestPlan_CsKeysSpiFlash, 16, 1, _
+        AddTestPlan("CsKeysSpiFlash", AddressOf TestPlan_CsKeysSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "This tests the CS cache round trip through the SPI flash, then the error checking.")
-        AddTestPlan("CsKeysImgFile", AddressOf TestPlan_CsKeysImgFile, 16, 1, _
+        AddTestPlan("CsKeysImgFile", AddressOf TestPlan_CsKeysImgFile, ConnType.SPIBLE, ConnType.NONE, _
                     "This reads, changes and writes the CS keys of an IMG file.")
-        AddTestPlan("CsKeysXuvFile", AddressOf TestPlan_CsKeysXuvFile, 16, 1, _
+        AddTestPlan("CsKeysXuvFile", AddressOf TestPlan_CsKeysXuvFile, ConnType.SPIBLE, ConnType.NONE, _
                     "This reads, changes and writes the CS keys of an XUV file.")
-        AddTestPlan("CsKeysKeyrFile", AddressOf TestPlan_CsKeysKeyrFile, 16, 1, _
+        AddTestPlan("CsKeysKeyrFile", AddressOf TestPlan_CsKeysKeyrFile, ConnType.SPIBLE, ConnType.NONE, _
                     "This reads, changes and writes the CS keys of a keyr file without a header.")
-        AddTestPlan("CsKeysReadKey", AddressOf TestPlan_CsKeysReadKey, 16, 1, _
+        AddTestPlan("CsKeysReadKey", AddressOf TestPlan_CsKeysReadKey, ConnType.SPIBLE, ConnType.NONE, _
                     "This reads keys of one, two and three values through a special XML key database.")
-        AddTestPlan("CsKeysWriteKey", AddressOf TestPlan_CsKeysWriteKey, 16, 1, _
+        AddTestPlan("CsKeysWriteKey", AddressOf TestPlan_CsKeysWriteKey, ConnType.SPIBLE, ConnType.NONE, _
                     "This writes a three-value key and checks that too few or too many values are refused.")
-        AddTestPlan("CsKeysMerge", AddressOf TestPlan_CsKeysMerge, 16, 1, _
+        AddTestPlan("CsKeysMerge", AddressOf TestPlan_CsKeysMerge, ConnType.SPIBLE, ConnType.NONE, _
                     "This merges keyr, XUV and IMG files into one cache.")
-        AddTestPlan("CsKeysCrossTarget", AddressOf TestPlan_CsKeysCrossTarget, 16, 1, _
+        AddTestPlan("CsKeysCrossTarget", AddressOf TestPlan_CsKeysCrossTarget, ConnType.SPIBLE, ConnType.NONE, _
                     "This writes the cache to the chip and reads it back on a new handle; both images must match.")
-        AddTestPlan("CsKeysOtauApp", AddressOf TestPlan_CsKeysOtauApp, 16, 1, _
+        AddTestPlan("CsKeysOtauApp", AddressOf TestPlan_CsKeysOtauApp, ConnType.SPIBLE, ConnType.NONE, _
                     "This checks that OTAU switches between the bootloader and app CS sections, each keeping its own crystal trim.")
-        AddTestPlan("NvmCustomEeprom", AddressOf TestPlan_NvmCustomEeprom, 16, 1, _
+        AddTestPlan("NvmCustomEeprom", AddressOf TestPlan_NvmCustomEeprom, ConnType.SPIBLE, ConnType.NONE, _
                     "NVM custom read/write line depth test on EEPROM.")
-        AddTestPlan("NvmCustomSpiFlash", AddressOf TestPlan_NvmCustomSpiFlash, 16, 1, _
+        AddTestPlan("NvmCustomSpiFlash", AddressOf TestPlan_NvmCustomSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "NVM custom read/write tests on SPI flash, with flash file updates on Bdk.")
-        AddTestPlan("NvmEeprom", AddressOf TestPlan_NvmEeprom, 16, 1, _
+        AddTestPlan("NvmEeprom", AddressOf TestPlan_NvmEeprom, ConnType.SPIBLE, ConnType.NONE, _
                     "EEPROM R/W function test.")
-        AddTestPlan("NvmSpiFlash", AddressOf TestPlan_NvmSpiFlash, 16, 1, _
+        AddTestPlan("NvmSpiFlash", AddressOf TestPlan_NvmSpiFlash, ConnType.SPIBLE, ConnType.NONE, _
                     "SPI-Flash read/write function test.")
-        AddTestPlan("NvmSpiFlashAltPios", AddressOf TestPlan_NvmSpiFlashAltPios, 16, 1, _
+        AddTestPlan("NvmSpiFlashAltPios", AddressOf TestPlan_NvmSpiFlashAltPios, ConnType.SPIBLE, ConnType.NONE, _
                     "SPI-Flash read/write function test with alt PIOs.")
-        AddTestPlan("2DeviceParallelEepromBurn", AddressOf TestPlan_2DeviceParallelEepromBurn, 16, 1, _
+        AddTestPlan("2DeviceParallelEepromBurn", AddressOf TestPlan_2DeviceParallelEepromBurn, ConnType.SPIBLE, ConnType.NONE, _
                     "This burns an image into the EEPROM of 2 devices (SPI ports 0-1) in parallel.")
-        AddTestPlan("4DeviceParallelEepromBurn", AddressOf TestPlan_4DeviceParallelEepromBurn, 16, 1, _
+        AddTestPlan("4DeviceParallelEepromBurn", AddressOf TestPlan_4DeviceParallelEepromBurn, ConnType.SPIBLE, ConnType.NONE, _
                     "This burns an image into the EEPROM of 4 devices (SPI ports 0-3) in parallel.")
-        AddTestPlan("8DeviceParallelEepromBurn", AddressOf TestPlan_8DeviceParallelEepromBurn, 16, 1, _
+        AddTestPlan("8DeviceParallelEepromBurn", AddressOf TestPlan_8DeviceParallelEepromBurn, ConnType.SPIBLE, ConnType.NONE, _
                     "This burns an image into the EEPROM of 8 devices (SPI ports 0-7) in parallel.")
-        AddTestPlan("16DeviceParallelEepromBurn", AddressOf TestPlan_16DeviceParallelEepromBurn, 16, 1, _
+        AddTestPlan("16DeviceParallelEepromBurn", AddressOf TestPlan_16DeviceParallelEepromBurn, ConnType.SPIBLE, ConnType.NONE, _
                     "This burns an image into the EEPROM of 16 devices (SPI ports 0-15) in parallel.")
     End Sub
 
