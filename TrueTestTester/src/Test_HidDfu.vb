@@ -116,7 +116,6 @@ Friend Class Test_HidDfu
 
     Private Function TestPlan_Versions() As Integer
         Dim build, major, minor, release As UShort
-        Dim retor As Integer = 0
 
         'start test
         Dim ret As Integer = Me.RunTest(HidDfu.hidDfuGetVersion(major, minor, release, build), 0, "hidDfuGetVersion")
@@ -134,9 +133,7 @@ Friend Class Test_HidDfu
         Log(vbTab & "Release = " & release)
         Log(vbTab & "Build = " & build)
 
-        ' Same value as Test.PASS.
-        retor = 1
-        Return retor
+        Return Test.PASS
     End Function
 
     ''' <summary>
@@ -175,7 +172,6 @@ Friend Class Test_HidDfu
     ''' forces FAIL.
     ''' </summary>
     Private Function TestPlan_ConnectDisconnect() As Integer
-        Dim retor As Integer = 0
         Dim ret As Integer = Test.PASS
 
         ' Try to disconnect when not connected.
@@ -183,7 +179,7 @@ Friend Class Test_HidDfu
 
         ' Try to connect with ingored usage params, should pass if VID, PID, are corect.
         If ret = Test.PASS Then
-            ret = Me.RunTest(Me.GetTick(), HidDfu.hidDfuConnect(DFU_MODE_VID, DFU_MODE_PID, CUShort(0), CUShort(0)), 0, "hidDfuConnect (ingore usage params)")
+            ret = Me.RunTest(Me.GetTick(), HidDfu.hidDfuConnect(DFU_MODE_VID, DFU_MODE_PID, 0, 0), 0, "hidDfuConnect (ingore usage params)")
         End If
 
         ' Try to disconnect after connecting with ingored params, should pass.
@@ -215,15 +211,13 @@ Friend Class Test_HidDfu
         If ret = Test.PASS Then
             ' -2 is the code expected both for a second connect while connected and for unknown
             ' IDs.
-            ret = Me.RunTest(Me.GetTick(), HidDfu.hidDfuConnect(0, 0, CUShort(0), CUShort(0)), -2, "hidDfuConnect (bad params)")
+            ret = Me.RunTest(Me.GetTick(), HidDfu.hidDfuConnect(0, 0, 0, 0), -2, "hidDfuConnect (bad params)")
         End If
 
-        retor = ret
-        Return retor
+        Return ret
     End Function
 
     Private Function TestPlan_BackupUpgrade() As Integer
-        Dim retor As Integer = 0
         Dim ret As Integer = Test.PASS
 
         ' Removes outputs of earlier runs, so a stale backup.dfu cannot satisfy the comparison
@@ -371,11 +365,10 @@ Friend Class Test_HidDfu
             Me.Log("Waiting for " & 3000 & "ms for re-enumeration")
             Threading.Thread.Sleep(3000)
 
-            ret = Me.RunTest(Me.GetTick(), HidDfu.hidDfuConnect(DFU_MODE_VID, DFU_MODE_PID, CUShort(0), CUShort(0)), -2, "hidDfuConnect (after reset)")
+            ret = Me.RunTest(Me.GetTick(), HidDfu.hidDfuConnect(DFU_MODE_VID, DFU_MODE_PID, 0, 0), -2, "hidDfuConnect (after reset)")
         End If
 
-        retor = ret
-        Return retor
+        Return ret
     End Function
 
     ''' <summary>
@@ -385,7 +378,6 @@ Friend Class Test_HidDfu
     Private Function TestPlan_SendCommand() As Integer
         'NOTE: This test plan requires that the "RUNNING_FW_B-135239" file be running on the HID Dfu device
 
-        Dim retor As Integer = 0
         Dim ret As Integer = Test.PASS
 
         ' Try to connect. The firmware takes a very long time to start up, throughout that time the USB device is sometimes
@@ -426,8 +418,7 @@ Friend Class Test_HidDfu
             ret = Test.FAIL
         End If
 
-        retor = ret
-        Return retor
+        Return ret
     End Function
 
 End Class
