@@ -154,14 +154,10 @@ Friend Class Test_TestE2
     ''' the base version.
     ''' </summary>
     Private Shadows Function GetTestFilePath(ByVal identifier As String) As String
-        Dim filePath As String
-
         ' For example, with NvmSizeKbits 128 and identifier "_prog" this gives TestFilesFolder &
         ' "te2_128kbit_prog.xpv". TestFilesFolder must already end with a path separator.
-        filePath = TestFilesFolder & TE2_FILE_PREFIX & NvmSizeKbits & TE2_FILE_SIZE_UNITS & _
+        Return TestFilesFolder & TE2_FILE_PREFIX & NvmSizeKbits & TE2_FILE_SIZE_UNITS & _
         identifier & TE2_FILE_EXTENSION
-
-        Return filePath
     End Function
 
     ' default unlock key assumed
@@ -170,21 +166,21 @@ Friend Class Test_TestE2
     End Function
 
     Private Function InitOverrideKey(ByVal devPos As Int16, ByRef unlockKey As String) As Integer
-        Dim emA As Integer
+        Dim spiIface As Integer
 
         ' Any SPI type other than LPT_SPI selects interface 2, and LPT_SPI selects 1.
         If Not GetConn(Test.ConnTarget.MASTER).SpiType() = Transports.SpiTypes.LPT_SPI Then
-            emA = 2  ' 2 means the 2nd version of the interface ( USB version)
+            spiIface = 2  ' 2 means the 2nd version of the interface ( USB version)
         Else
-            emA = 1
+            spiIface = 1
         End If
         ' Only an empty string takes the plain te2Open path. Nothing and any non-empty key both go
         ' to te2OpenSpiUnlock, which TestE2SpiUnlock relies on to check that a Nothing key is
         ' rejected.
         If (unlockKey Is Nothing) OrElse (unlockKey <> String.Empty) Then
-            Return te2OpenSpiUnlock(emA, Transports.GetSpiPortNumber(GetConn(Test.ConnTarget.MASTER).spiTransOpts), devPos, unlockKey)
+            Return te2OpenSpiUnlock(spiIface, Transports.GetSpiPortNumber(GetConn(Test.ConnTarget.MASTER).spiTransOpts), devPos, unlockKey)
         Else
-            Return te2Open(emA, Transports.GetSpiPortNumber(GetConn(Test.ConnTarget.MASTER).spiTransOpts), devPos)
+            Return te2Open(spiIface, Transports.GetSpiPortNumber(GetConn(Test.ConnTarget.MASTER).spiTransOpts), devPos)
         End If
     End Function
 
@@ -401,25 +397,19 @@ Friend Class Test_TestE2
 
     ' wrapper function for gang auto case
     Public Function TestGangBlockingAuto() As Integer
-        Dim ret As Integer = 0
         ' Mask 0 means auto-detect. Mask 3 means positions 0 and 1.
-        ret = TestGangBlockingMain(0, 3)
-        Return ret
+        Return TestGangBlockingMain(0, 3)
     End Function
 
     ' wrapper function for gang success
     Public Function TestGangBlocking() As Integer
-        Dim ret As Integer = 0
-        ret = TestGangBlockingMain(3, 3)
-        Return ret
+        Return TestGangBlockingMain(3, 3)
     End Function
 
     ' wrapper function for gang partial failure case
     Public Function TestGangBlockingPartialFailure() As Integer
-        Dim ret As Integer = 0
         ' Broadcast to positions 0 and 1 while only position 0 (mask 1) is fitted.
-        ret = TestGangBlockingMain(3, 1)
-        Return ret
+        Return TestGangBlockingMain(3, 1)
     End Function
 
     ' main function for gang testing
@@ -507,10 +497,10 @@ Friend Class Test_TestE2
         ' expects 0 and position 1 expects -1, giving deviceCount 1.
         For i = 0 To MAX_MULTISPI_DEVICES - 1
             ' check to see if in mask
-            If CInt(maskTranslation >> i And &H1) = &H1 Then
+            If (maskTranslation >> i And &H1) = &H1 Then
                 ' determine error code
                 resultExpected = 0
-                If CInt(expectedMask >> i And &H1) = 0 Then
+                If (expectedMask >> i And &H1) = 0 Then
                     resultExpected = -1
                 End If
 
@@ -618,10 +608,6 @@ Friend Class Test_TestE2
     End Function
 
     Private Function WaitForCompletion() As Integer
-        Dim resultCode As Integer = 0
-        Dim state As Integer
-        state = -1
-
         Do
             ' Sleeps before the first check, so every wait takes at least 100 ms. There is no
             ' timeout: the loop runs for as long as te2IsBusy stays true.
@@ -629,9 +615,7 @@ Friend Class Test_TestE2
         Loop While te2IsBusy()
 
         ' Reads the outcome of the background operation that has just finished.
-        resultCode = te2GetResult()
-
-        Return resultCode
+        Return te2GetResult()
     End Function
 
     ' checkform detected devices from spi gang test
@@ -667,7 +651,7 @@ Friend Class Test_TestE2
         ' determine if one of the expected devices did not fail
         Dim i As UInt16
         For i = 0 To (MAX_MULTISPI_DEVICES - 1)
-            If CInt((failedDevices And expectedDevices) >> i And &H1) = 1 Then
+            If ((failedDevices And expectedDevices) >> i And &H1) = 1 Then
                 Return True
             End If
         Next
@@ -782,7 +766,7 @@ Friend Class Test_TestE2
         ' Nothing, a one-character key and WRONG_UNLOCK_KEY all reach te2OpenSpiUnlock and must
         ' each fail with -1.
         If RunTE2Test(InitOverrideKey(-1, Nothing), -1, "te2OpenSpiUnlock") <> 1 Then Return result
-        If RunTE2Test(InitOverrideKey(-1, "j"), -1, "te2OpenSpiUnlock") <> 1 Then Return result
+        If RunTE2Test(InitOverrideKey(-1, INVALID_FORMAT_UNLOCK_KEY), -1, "te2OpenSpiUnlock") <> 1 Then Return result
         If RunTE2Test(InitOverrideKey(-1, WRONG_UNLOCK_KEY), -1, "te2OpenSpiUnlock") <> 1 Then Return result
 
         'Acid to unlock Fw and set correct unlock key (as maybe different from Vultan's default)
