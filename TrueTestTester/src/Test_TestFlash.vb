@@ -345,7 +345,7 @@ Class Test_TestFlash
                                             ByRef trans As System.Text.StringBuilder, _
                                             ByRef count As UInt16) As Boolean
 
-        If Not GetAvailableSpiPorts(ports, trans, count) = 0 Then
+        If Not GetAvailableSpiPorts(ports, trans, count) = TF_PASS Then
             Return False
         End If
         Return True
@@ -368,14 +368,14 @@ Class Test_TestFlash
 
         ' A failed call that leaves sz nonzero is treated as a report of the buffer size needed.
         ' Both buffers are grown to it and the call is retried once.
-        If (ret <> 0) And (sz <> 0) Then
+        If (ret <> TF_PASS) And (sz <> 0) Then
             Log("Resizing storage for port strings")
             ports.Capacity = sz
             trans.Capacity = sz
             ret = flGetAvailableSpiPorts(sz, ports, trans, count)
         End If
 
-        If ret <> 0 Then
+        If ret <> TF_PASS Then
             Log("Error getting transports")
             Return ret
         End If
@@ -394,7 +394,6 @@ Class Test_TestFlash
 
     Private Function Open(ByVal tf As TestFlash_Interface) As Integer
         Dim spi As Integer
-        Dim ret As Integer
 
         ' The library's transport code is 1 for LPT SPI and 2 for any other SPI type. The
         ' multi-device tests that bypass this helper pass 2 directly.
@@ -404,13 +403,11 @@ Class Test_TestFlash
             spi = 2
         End If
 
-        ret = tf.Open(spi, Transports.GetSpiPortNumber(GetConn(ConnTarget.MASTER).spiTransOpts))
-        Return ret
+        Return tf.Open(spi, Transports.GetSpiPortNumber(GetConn(ConnTarget.MASTER).spiTransOpts))
     End Function
 
     Private Function OpenOverrideKey(ByVal tf As TestFlash_Interface, ByRef unlockKey As String) As Integer
         Dim spi As Integer
-        Dim ret As Integer
 
         If GetConn(ConnTarget.MASTER).SpiType = Transports.SpiTypes.LPT_SPI Then
             spi = 1
@@ -418,8 +415,7 @@ Class Test_TestFlash
             spi = 2
         End If
 
-        ret = tf.OpenOverrideKey(spi, Transports.GetSpiPortNumber(GetConn(ConnTarget.MASTER).spiTransOpts), unlockKey)
-        Return ret
+        Return tf.OpenOverrideKey(spi, Transports.GetSpiPortNumber(GetConn(ConnTarget.MASTER).spiTransOpts), unlockKey)
     End Function
 
     ''' <summary>
@@ -925,7 +921,7 @@ Class Test_TestFlash
 
         For Each tf As TestFlash_Interface In Interfaces()
 
-            If RunTest(Open(tf), 0, "Init") <> 1 Then
+            If RunTest(Open(tf), TF_PASS, "Init") <> 1 Then
                 Exit Function
             End If
 
@@ -972,10 +968,10 @@ Class Test_TestFlash
             End If
 
             Try
-                ' Both reads are expected to fail with -1 before the real image is loaded.
-                If RunTest(tf.ReadProgramFiles(GetTestFilePath("bc_abc")), -1, "ReadProgramFiles") <> 1 Then Exit Function
+                ' Both reads are expected to fail with TF_FAIL before the real image is loaded.
+                If RunTest(tf.ReadProgramFiles(GetTestFilePath("bc_abc")), TF_FAIL, "ReadProgramFiles") <> 1 Then Exit Function
 
-                If RunTest(tf.ReadProgramFiles(GetTestFilePath("bc_abc.xpv")), -1, "ReadProgramFiles") <> 1 Then Exit Function
+                If RunTest(tf.ReadProgramFiles(GetTestFilePath("bc_abc.xpv")), TF_FAIL, "ReadProgramFiles") <> 1 Then Exit Function
 
                 Dim type As Byte = 0
                 ' Only uEnergy changes the flash type, to SPI flash (1). Other chips keep the
@@ -1236,9 +1232,6 @@ Class Test_TestFlash
 
     Private Function TestFlashGangSpawnMain(ByVal broadcastmask As UInt16) As Integer
         Dim ret As Integer
-        ' The return value is overwritten by ret, which is RunTest's 1 or 0, so TF_FAIL is never
-        ' what callers receive.
-        TestFlashGangSpawnMain = TF_FAIL
 
         ret = RunTest(flGangProgramSpawn(broadcastmask, 0, 1, 1), TF_PASS, "flGangProgramSpawn")
 
@@ -1282,7 +1275,7 @@ Class Test_TestFlash
         ' Check that the selected SPI transport is detectable
         Dim count As UInt16
         Dim ports As Text.StringBuilder = Nothing
-        If RunTest(GetAvailableSpiPorts(ports, Nothing, count), 0, "flGetAvailableSpiPorts") <> 1 Then
+        If RunTest(GetAvailableSpiPorts(ports, Nothing, count), TF_PASS, "flGetAvailableSpiPorts") <> 1 Then
             Exit Function
         End If
 
@@ -1327,22 +1320,22 @@ Class Test_TestFlash
         End Try
 
         ' Check the transport can be converted to a port
-        Dim portnum As System.Text.StringBuilder = New System.Text.StringBuilder(spiTransArray(selectedPort).Length)
-        Dim portfound_uint As UInt32
+        Dim portName As System.Text.StringBuilder = New System.Text.StringBuilder(spiTransArray(selectedPort).Length)
+        Dim device As UInt32
 
-        If RunTest(flmConvertSpiPort(spiTransArray(selectedPort), portnum, portfound_uint), _
+        If RunTest(flmConvertSpiPort(spiTransArray(selectedPort), portName, device), _
                     TF_PASS, "flmConvertSpiPort") <> 1 Then
             Exit Function
         End If
 
         ' The device number returned by flmConvertSpiPort selects the bit used in the multi open
         ' below.
-        Dim deviceNum As Integer = CType(portfound_uint, Integer)
+        Dim deviceNum As Integer = CType(device, Integer)
 
         ' Initialise flash transport to device
         Dim tx As New TestFlash_Multi_Interface()
 
-        If RunTest(tx.OpenTrans(portnum.ToString, deviceNum, 26), _
+        If RunTest(tx.OpenTrans(portName.ToString, deviceNum, 26), _
                     TF_PASS, _
                     "flmOpenTrans") <> 1 Then
             Exit Function
@@ -1378,33 +1371,33 @@ Class Test_TestFlash
             End If
 
             Try
-                Dim deviceId As UInt32 = 0
-                Dim deviceName As New Text.StringBuilder(200)
-                Dim fileId As UInt32 = 0
-                Dim fileName As New Text.StringBuilder(200)
+                Dim loaderId As UInt32 = 0
+                Dim loaderName As New Text.StringBuilder(200)
+                Dim stackId As UInt32 = 0
+                Dim stackName As New Text.StringBuilder(200)
 
-                If RunTest(tf.GetFirmwareIds(0, deviceId, deviceName, fileId, fileName, 200), _
+                If RunTest(tf.GetFirmwareIds(0, loaderId, loaderName, stackId, stackName, 200), _
                     TF_PASS, "GetFirmwareId") <> 1 Then
                     Exit Function
                 End If
 
                 Log("Firmware ids from device:")
-                LogFirmwareIds(deviceId, deviceName.ToString, fileId, fileName.ToString)
+                LogFirmwareIds(loaderId, loaderName.ToString, stackId, stackName.ToString)
 
                 ' Try getting the firmware ids from file:
-                If RunTest(tf.ReadProgramFiles(GetTestFilePath("bc_cyt.xpv")), 0, "ReadProgramFiles") <> 1 Then
+                If RunTest(tf.ReadProgramFiles(GetTestFilePath("bc_cyt.xpv")), TF_PASS, "ReadProgramFiles") <> 1 Then
                     Exit Function
                 End If
 
                 ' Source 1 reads the IDs from the file just loaded. The same buffers are reused,
                 ' so the device values are overwritten.
-                If RunTest(tf.GetFirmwareIds(1, deviceId, deviceName, fileId, fileName, 200), _
+                If RunTest(tf.GetFirmwareIds(1, loaderId, loaderName, stackId, stackName, 200), _
                     TF_PASS, "GetFirmwareId") <> 1 Then
                     Exit Function
                 End If
 
                 Log("Firmware ids from file:")
-                LogFirmwareIds(deviceId, deviceName.ToString, fileId, fileName.ToString)
+                LogFirmwareIds(loaderId, loaderName.ToString, stackId, stackName.ToString)
 
             Finally
                 tf.Close()
@@ -1441,11 +1434,11 @@ Class Test_TestFlash
         Dim firmware_id As Integer
         ' The buffers hold 17 entries, and read_ps is given a limit of 16 words.
         Dim data(0 To 16) As UInt16
-        Dim byte_count As UInt16
+        Dim wordCount As UInt16
         Dim i As Integer
 
         Dim sizes(0 To 32) As UInt16
-        Dim stores(0 To 16) As UInt16
+        Dim written(0 To 16) As UInt16
         Dim saved(0 To 16) As UInt16
         Dim ver_buf As New System.Text.StringBuilder(32)
 
@@ -1470,47 +1463,46 @@ Class Test_TestFlash
         TestPS = get_firmware_id(firmware_id, sizes(0), uVersion)
         Log("Firmware ID = " & CStr(firmware_id))
 
-        ' 7 is PS_STORES_IFR, which equals I + F + R = 1 + 2 + 4. Reads see all three stores,
-        ' while the writes below go to store I (1) only.
-        set_stores(7)
-        ' Key 1 (PSKEY_BDADDR) is saved first so that its first 4 words can be written back after
+        ' Reads see all three stores I, F and R, while the writes below go to store I only.
+        set_stores(PS_STORES_IFR)
+        ' PSKEY_BDADDR is saved first so that its first 4 words can be written back after
         ' the test.
-        If RunTest(read_ps(1, saved(0), 16, byte_count), TP_PASS, "read_ps") <> 1 Then
+        If RunTest(read_ps(PSKEY_BDADDR, saved(0), PS_MAX_DATA, wordCount), TP_PASS, "read_ps") <> 1 Then
             GoTo PsFailed
         End If
-        set_stores(1)
+        set_stores(PS_STORES_I)
         Randomize()
         For i = 0 To 3
             data(i) = 0
             ' Rnd is below 1, but CUShort rounds to nearest, so values run from 0 to 256. For
             ' example, 0.999 × 256 = 255.7 becomes 256.
-            stores(i) = CUShort(256 * Rnd())
-            Log("RndVal(" & CStr(i) & ") = " & CStr(stores(i)))
+            written(i) = CUShort(256 * Rnd())
+            Log("RndVal(" & CStr(i) & ") = " & CStr(written(i)))
         Next
 
-        If RunTest(write_ps_verify(1, stores(0), 4), TP_PASS, "write_ps_verify") <> 1 Then
+        If RunTest(write_ps_verify(PSKEY_BDADDR, written(0), 4), TP_PASS, "write_ps_verify") <> 1 Then
             GoTo PsFailed
         End If
-        set_stores(7)
-        If RunTest(read_ps(1, data(0), 16, byte_count), TP_PASS, "read_ps") <> 1 Then
+        set_stores(PS_STORES_IFR)
+        If RunTest(read_ps(PSKEY_BDADDR, data(0), PS_MAX_DATA, wordCount), TP_PASS, "read_ps") <> 1 Then
             GoTo PsFailed
         End If
 
         i = 0
-        ' This is a post-test loop, so at least entry 0 is compared even when byte_count is 0.
+        ' This is a post-test loop, so at least entry 0 is compared even when wordCount is 0.
         Do
             Log("Read value(" & CStr(i) & ") = " & CStr(data(i)))
-            If data(i) <> stores(i) Then
+            If data(i) <> written(i) Then
                 Log("ERROR: Data mismatch")
                 IncrementFailures()
                 GoTo PsFailed
             End If
             i += 1
-        Loop While i < byte_count
-        set_stores(1)
+        Loop While i < wordCount
+        set_stores(PS_STORES_I)
 
 
-        If RunTest(write_ps(1, saved(0), 4), TP_PASS, "write_ps") <> 1 Then
+        If RunTest(write_ps(PSKEY_BDADDR, saved(0), 4), TP_PASS, "write_ps") <> 1 Then
             GoTo PsFailed
         End If
         If RunTest(clear_ps(PSKEY_USR0), TP_PASS, "clear_ps") <> 1 Then
@@ -1519,14 +1511,14 @@ Class Test_TestFlash
 
         ' After clear_ps the key must no longer be readable, so a read failure is the expected
         ' result.
-        If RunTest(read_ps(PSKEY_USR0, data(0), 16, byte_count), TP_FAIL, "read_ps") <> 1 Then
+        If RunTest(read_ps(PSKEY_USR0, data(0), PS_MAX_DATA, wordCount), TP_FAIL, "read_ps") <> 1 Then
             GoTo PsFailed
         End If
 
         data(0) = 1
 
-        ' &H420 is 1056, the same key as PSKEY_AMUX_AIO1. The write is expected to fail.
-        If RunTest(write_ps_verify(&H420S, data(0), 1), TP_FAIL, "write_ps_verify") <> 1 Then
+        ' The write is expected to fail.
+        If RunTest(write_ps_verify(PSKEY_AMUX_AIO1, data(0), 1), TP_FAIL, "write_ps_verify") <> 1 Then
             GoTo PsFailed
         End If
 
@@ -1552,7 +1544,7 @@ PsFailed:
     Private Function TestFlashProgramAndWait(ByVal tf As TestFlash_Interface) As Integer
         Dim prg As Integer
         TestFlashProgramAndWait = 0
-        If RunTest(tf.ProgramSpawn(), 0, "xxxProgramSpawn") <> 1 Then
+        If RunTest(tf.ProgramSpawn(), TF_PASS, "xxxProgramSpawn") <> 1 Then
             Exit Function
         End If
 
@@ -1564,7 +1556,7 @@ PsFailed:
 
         Log("Finished Programming Flash")
 
-        If RunTest(tf.GetLastError(), 0, "xxxGetLastError") <> 1 Then
+        If RunTest(tf.GetLastError(), FLASH_ERROR_NONE, "xxxGetLastError") <> 1 Then
             Exit Function
         End If
 
@@ -1653,7 +1645,7 @@ PsFailed:
 
         Dim tf As New TestFlash_Legacy_Interface
         ' Start with a clean sheet
-        If RunTest(Open(tf), 0, "flInit") <> 1 Then
+        If RunTest(Open(tf), TF_PASS, "flInit") <> 1 Then
             Exit Function
         End If
 
@@ -1702,7 +1694,7 @@ PsFailed:
 
         Dim tfm As New TestFlash_Multi_Interface
 
-        If RunTest(Open(tfm), 0, "flmInit") <> 1 Then
+        If RunTest(Open(tfm), TF_PASS, "flmInit") <> 1 Then
             Exit Function
         End If
 
@@ -1872,16 +1864,16 @@ PsFailed:
                 If chipFamily = ChipFamilies.uEnergy Then
                     ' Mask &H3 selects devices 0 and 1. These calls reach both boards only when
                     ' master and slave are on ports 0 and 1.
-                    If RunTest(flmSetFlashType(&H3S, 1), TF_PASS, "flmSetFlashType") <> 1 Then
+                    If RunTest(flmSetFlashType(&H3, 1), TF_PASS, "flmSetFlashType") <> 1 Then
                         Exit Function
                     End If
                 End If
 
-                If RunTest(flmEraseBlock(&H3S), TF_PASS, "flmEraseBlock") <> 1 Then
+                If RunTest(flmEraseBlock(&H3), TF_PASS, "flmEraseBlock") <> 1 Then
                     Exit Function
                 End If
 
-                If RunTest(flmProgramSpawn(&H3S, 0, 0, 0), TF_PASS, "flmProgramSpawn") <> 1 Then
+                If RunTest(flmProgramSpawn(&H3, 0, 0, 0), TF_PASS, "flmProgramSpawn") <> 1 Then
                     Exit Function
                 End If
 
@@ -1897,11 +1889,11 @@ PsFailed:
 
                 Log("Finished Programming Flash")
 
-                If RunTest(mastertf.GetLastError(), 0, "Master flmGetDeviceError") <> 1 Then
+                If RunTest(mastertf.GetLastError(), FLASH_ERROR_NONE, "Master flmGetDeviceError") <> 1 Then
                     Exit Function
                 End If
 
-                If RunTest(slavetf.GetLastError(), 0, "Slave flmGetDeviceError") <> 1 Then
+                If RunTest(slavetf.GetLastError(), FLASH_ERROR_NONE, "Slave flmGetDeviceError") <> 1 Then
                     Exit Function
                 End If
 
@@ -1909,7 +1901,7 @@ PsFailed:
                 LogDownloadTime(slavetf)
 
                 ' Start the application running
-                If RunTest(flmResetAndStart(&H3S), TF_PASS, "Master flmResetAndStart") <> 1 Then
+                If RunTest(flmResetAndStart(&H3), TF_PASS, "Master flmResetAndStart") <> 1 Then
                     Exit Function
                 End If
             Finally
@@ -1924,11 +1916,11 @@ PsFailed:
 
     Function Flash16Devices() As Integer
         ' &HFFFF sets bits 0 to 15, which means devices 0 to 15. &HF means devices 0 to 3.
-        Return FlashDevices(CUInt(&HFFFF))
+        Return FlashDevices(&HFFFF)
     End Function
 
     Function GangProgram16Devices() As Integer
-        Return GangProgramDevices(CUShort(&HFFFF))
+        Return GangProgramDevices(&HFFFF)
     End Function
 
     Function FlashOneDevice() As Integer
@@ -1944,7 +1936,7 @@ PsFailed:
     End Function
 
     Function GangProgram4Devices() As Integer
-        Return GangProgramDevices(&HFS)
+        Return GangProgramDevices(&HF)
     End Function
     Private Function GangProgram2DevicesSqif() As Integer
         ' Type 2 selects SQIF, and mask 3 selects gang positions 0 and 1.
@@ -2070,7 +2062,7 @@ PsFailed:
         ' unexpectedly succeeded.
         res = tf.Open(2, 30)
         If RunTest(res, TF_DEVICE_FAIL, "flmOpen") <> 1 Then
-            If res = 0 Then
+            If res = TF_PASS Then
                 tf.Close()
             End If
             Exit Function
@@ -2171,7 +2163,6 @@ PsFailed:
         TestFlashUnitTest_T1_10_D = 0
 
         Dim tf(0 To 31) As TestFlash_Multi_Interface
-        Dim tfAlt As New TestFlash_Multi_Interface
         For i As Integer = 0 To UBound(tf) Step 1
             tf(i) = New TestFlash_Multi_Interface
         Next
@@ -2347,7 +2338,7 @@ PsFailed:
                     Exit Function
                 End If
 
-                If RunTest(t.result, 0, "Thread result") <> 1 Then
+                If RunTest(t.result, TF_PASS, "Thread result") <> 1 Then
                     Exit Function
                 End If
             Finally
@@ -2788,7 +2779,7 @@ PsFailed:
 
                 ' A failed open counts as an error and skips the Try block, so nothing is closed
                 ' for that attempt.
-                If tf.Open(2, device) <> 0 Then
+                If tf.Open(2, device) <> TF_PASS Then
                     errors = errors + 1
                     Continue Do
                 End If
@@ -2799,11 +2790,11 @@ PsFailed:
                         passes = passes + 1
                         Continue Do
                     Else
-                        If tf.FlashErase() <> 0 Then
+                        If tf.FlashErase() <> TF_PASS Then
                             errors = errors + 1
                             Continue Do
                         End If
-                        If tf.ProgramBlock() = 0 Then
+                        If tf.ProgramBlock() = TF_PASS Then
                             passes = passes + 1
                             Continue Do
                         End If
@@ -3112,35 +3103,35 @@ PsFailed:
     ''' Test locking functions of flash tool.
     ''' </summary>
     Public Function TestFlashSpiUnlockSqifUnitTest() As Integer
-        Dim ret As Integer
+        Dim wrongKeyResult As Integer
         TestFlashSpiUnlockSqifUnitTest = 0
         For Each tf As TestFlash_Interface In Interfaces()
             ' A wrong key is expected to give TF_FAIL through the legacy API and TF_DEVICE_FAIL
             ' through the multi API.
             If TypeOf (tf) Is TestFlash_Legacy_Interface Then
-                ret = TF_FAIL
+                wrongKeyResult = TF_FAIL
             Else
-                ret = TF_DEVICE_FAIL
+                wrongKeyResult = TF_DEVICE_FAIL
             End If
             'this should fail as no key is supplied but SPI needs it
             If RunTest(OpenOverrideKey(tf, Nothing), TF_FAIL, "Init") <> 1 Then
                 Exit Function
             End If
             'test with wrong key
-            If RunTest(OpenOverrideKey(tf, "j"), TF_FAIL, "Init") <> 1 Then
+            If RunTest(OpenOverrideKey(tf, INVALID_FORMAT_UNLOCK_KEY), TF_FAIL, "Init") <> 1 Then
                 Exit Function
             End If
             'this should fail as wrong key supplied but SPI needs it
-            If RunTest(OpenOverrideKey(tf, WRONG_UNLOCK_KEY), ret, "Init") <> 1 Then
+            If RunTest(OpenOverrideKey(tf, WRONG_UNLOCK_KEY), wrongKeyResult, "Init") <> 1 Then
                 Exit Function
             End If
             'this should set the key
-            If RunTest(Open(tf), 0, "Init") <> 1 Then
+            If RunTest(Open(tf), TF_PASS, "Init") <> 1 Then
                 Exit Function
             End If
             tf.Close() 'close the connection after setting the key
             'this should pass as the key was already supplied with the last connection
-            If RunTest(Open(tf), 0, "Init") <> 1 Then
+            If RunTest(Open(tf), TF_PASS, "Init") <> 1 Then
                 Exit Function
             End If
 
@@ -3161,8 +3152,7 @@ PsFailed:
     Public Overrides ReadOnly Property SupportsSPIUnlocking() As Boolean
         Get
             ' Always True, so the GUI offers the SPI-unlock key for this test set.
-            Dim ret As Boolean = True
-            Return ret
+            Return True
         End Get
     End Property
 
