@@ -18,8 +18,6 @@ Partial Class Test_uEnergyTest
         ' failure skips the remaining checks.
         Dim rc As Integer = 1
 
-        Dim returnValue As Integer = 0
-
         Dim handle As IntPtr
 
         Dim legalNumKeys As UInt16 = 10
@@ -157,8 +155,7 @@ Partial Class Test_uEnergyTest
             rc = 0
         End If
 
-        returnValue = rc
-        Return returnValue
+        Return rc
     End Function
 
     ''' <summary>
@@ -168,7 +165,6 @@ Partial Class Test_uEnergyTest
     ''' </summary>
     Private Function TestPlan_CsKeysMerge() As Integer
         Dim rc As Integer = 1
-        Dim returnValue As Integer = 0
         Dim handle As IntPtr
         'Merge sets of keys each from a separate keyr file. Some keys overlap. Others are
         'unique to each file. Each keyr file has different but complementary settings for
@@ -198,7 +194,7 @@ Partial Class Test_uEnergyTest
         ' -Use of a keyr without version information.
         If rc = 1 Then
             ' Expected to fail with -40: the keyr file just loaded carries no header.
-            rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheWriteToChip(handle, 1, 0), -40, _
+            rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheWriteToChip(handle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 0), -40, _
                          "uetCsCacheWriteToChip (no header)")
         End If
 
@@ -288,8 +284,7 @@ Partial Class Test_uEnergyTest
             rc = 0
         End If
 
-        returnValue = rc
-        Return returnValue
+        Return rc
     End Function
     ''' <summary>
     ''' Writes bdaddr, crystal_ftrim and user_keys into the cache, merges read3.keyr, and checks
@@ -298,7 +293,6 @@ Partial Class Test_uEnergyTest
     ''' </summary>
     Private Function Test_IncompleteKeyrMerge(ByVal handle As IntPtr) As Integer
         Dim rc As Integer = 1
-        Dim returnValue As Integer = 0
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''
         ' Incomplete key tests
@@ -402,8 +396,7 @@ Partial Class Test_uEnergyTest
                 Next
             End If
         End If
-        returnValue = rc
-        Return returnValue
+        Return rc
     End Function
 
     ''' <summary>
@@ -427,7 +420,7 @@ Partial Class Test_uEnergyTest
                          "uetCsCacheReadFromFile (xuv)")
         End If
         If rc = 1 Then
-            rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheWriteToChip(handle, 1, 0), 0, _
+            rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheWriteToChip(handle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 0), 0, _
                          "uetCsCacheWriteToChip")
         End If
         If rc = 1 Then
@@ -451,7 +444,7 @@ Partial Class Test_uEnergyTest
         If rc = 1 Then
             ' Reading on a new handle means img2 reflects what the chip returns, which the
             ' comparison checks against what was written.
-            rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheReadFromChip(handle, 1, 0), 0, _
+            rc = RunTest(GetTick(), handle, uEnergyTest.uetCsCacheReadFromChip(handle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 0), 0, _
                          "uetCsCacheReadFromChip")
         End If
         If rc = 1 Then

@@ -8,7 +8,7 @@ Partial Class Test_uEnergyTest
     Private Const FNAME_WRITE_IMG_OTA_COMBINED_1 As String = "write_ota_combined1.img"
 
     Private Const FNAME_UNSUPPORTED_1 As String = "unsupported.abc"
-    Private Const FNAME_NON_EXISTANT_1 As String = "xxx.yyy"
+    Private Const FNAME_NON_EXISTENT_1 As String = "xxx.yyy"
     Private Const FNAME_XML_2 As String = "dummy_csdb.xml"
 
 #End Region
@@ -19,16 +19,16 @@ Partial Class Test_uEnergyTest
     ''' types. It returns 1 only if every step returned 1. Each step runs only while fStatus is
     ''' still 1, so the first failure skips the rest.
     ''' </summary>
-    Private Function TestPlan_CsKeysErrorChecking(ByVal chipType As Byte) As Integer
+    Private Function TestPlan_CsKeysErrorChecking(ByVal nvmType As Byte) As Integer
         Dim fStatus As Integer = 1
         Dim uetHandle As IntPtr
-        Dim crystalFTrimValue As UInt16
+        Dim csVersion As UInt16
 
         ' Open by xml
         If (fStatus = 1) Then
             ' A missing file, an unsupported extension and a dummy XML file must all fail to open
             ' with -40.
-            fStatus = CsXmlOpenErrorCheckerHelper(uetHandle, GetTestFilePath(FNAME_NON_EXISTANT_1), -40)
+            fStatus = CsXmlOpenErrorCheckerHelper(uetHandle, GetTestFilePath(FNAME_NON_EXISTENT_1), -40)
         End If
         If (fStatus = 1) Then
             fStatus = CsXmlOpenErrorCheckerHelper(uetHandle, GetTestFilePath(FNAME_UNSUPPORTED_1), -40)
@@ -41,12 +41,12 @@ Partial Class Test_uEnergyTest
         If (fStatus = 1) Then
             ' This open of a file that does not exist is expected to fail with -40, and the handle
             ' it leaves is used below to check that every cache call rejects it with -41.
-            fStatus = internal_uetOpen(ConnTarget.DONGLE, uetHandle, GetTestFilePath(FNAME_NON_EXISTANT_1), -40)
+            fStatus = internal_uetOpen(ConnTarget.DONGLE, uetHandle, GetTestFilePath(FNAME_NON_EXISTENT_1), -40)
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, chipType, 0), -41, "uetCsCacheReadFromChip (invalid handle)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, nvmType, 0), -41, "uetCsCacheReadFromChip (invalid handle)")
             End If
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, chipType, 0), -41, "uetCsCacheWriteToChip (invalid handle)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, nvmType, 0), -41, "uetCsCacheWriteToChip (invalid handle)")
             End If
             If (fStatus = 1) Then
                 fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromFile(uetHandle, GetTestFilePath(FNAME_READ_KEYR_1)), -41, "uetCsCacheReadFromFile (invalid handle)")
@@ -65,7 +65,7 @@ Partial Class Test_uEnergyTest
                 fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteItem(uetHandle, XTAL_TRIM_KEY_NAME, valueBuffer, length), -41, "uetCsCacheWriteItem (invalid handle)")
             End If
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheGetVersion(uetHandle, crystalFTrimValue), -41, "uetCsCacheGetVersion (invalid handle)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheGetVersion(uetHandle, csVersion), -41, "uetCsCacheGetVersion (invalid handle)")
             End If
             If (fStatus = 1) Then
                 fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheFileMerge(uetHandle, "source.xuv", 0), -41, "uetCsCacheFileMerge (invalid handle)")
@@ -88,14 +88,14 @@ Partial Class Test_uEnergyTest
 
         ' Cs get/write
         If (fStatus = 1) Then
-            ' Chip types 0 and 3 must be rejected with -10 before the valid chipType is used.
+            ' NVM types 0 and 3 must be rejected with -10 before the valid nvmType is used.
             fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, 0, 0), -10, "uetCsCacheReadFromChip (invalid type #1)")
         End If
         If (fStatus = 1) Then
             fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, 3, 0), -10, "uetCsCacheReadFromChip (invalid type #2)")
         End If
         If (fStatus = 1) Then
-            fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, chipType, 0), 0, "uetCsCacheReadFromChip")
+            fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, nvmType, 0), 0, "uetCsCacheReadFromChip")
         End If
 
         ' On Windows Vista or higher version, verify UAC
@@ -207,7 +207,7 @@ Partial Class Test_uEnergyTest
 
             ' Update the keys
             If (fStatus = 1) Then
-                ' This is applied to the value read after the OTAU at 168, which is the app
+                ' This is applied to the value read after the app CS OTAU above, which is the app
                 ' section's trim.
                 valueBuffer(0) += 10
                 crystalFTrimAppValue = valueBuffer(0)
@@ -225,25 +225,25 @@ Partial Class Test_uEnergyTest
                     Log("The following two files should differ only by six lines: read_ota_combined1.img and write_ota_combined1.img")
                     Log("    i)   @000000 ....")
                     Log("    ii)  @00000C ....")
-                    ' These numbers must track the increments at 160 and 180: the trim at @000046
+                    ' These numbers must track the two increments above: the trim at @000046
                     ' is raised by 5 and the one at @003D3E by 10 (&HA), so changing either
                     ' increment without changing this log sends the tester to check the wrong
                     ' difference.
-                    Log(String.Format("    iii)  @000046 [The newer file will be adjusted by {0} vs. the older file]", CUShort(&H5).ToString()))
+                    Log(String.Format("    iii)  @000046 [The newer file will be adjusted by {0} vs. the older file]", 5))
                     Log("    iv)   @003D00 ....")
                     Log("    v)  @003D0C ....")
-                    Log(String.Format("    vi)  @003D3E [The newer file will be adjusted by {0} vs. the older file]", CUShort(&HA).ToString()))
+                    Log(String.Format("    vi)  @003D3E [The newer file will be adjusted by {0} vs. the older file]", 10))
                 End If
             End If
 
             ' Write Cs File To Chip
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, 1, 0), 0, "uetCsCacheWriteToChip")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 0), 0, "uetCsCacheWriteToChip")
             End If
 
             ' Read from the chip into the cache
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, 1, 0), 0, "uetCsCacheReadFromChip")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 0), 0, "uetCsCacheReadFromChip")
             End If
 
             ' Check the crystal ftrim values for the write
@@ -290,7 +290,7 @@ Partial Class Test_uEnergyTest
             ' OTAU over the main application config section (with offset)
             If (fStatus = 1) Then
                 ' &H3D00 is the offset of the second section listed in the manual-check log, so
-                ' this should select the same app section as version &H5 did at 168.
+                ' this should select the same app section as version &H5 did above.
                 fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheOtauApp(uetHandle, &H0, &H3D00), 0, "uetCsCacheOtauApp (app CS with offset)")
             End If
 
@@ -311,7 +311,7 @@ Partial Class Test_uEnergyTest
 
             ' Read from the chip into the cache (config only)
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, 1, 1), 0, "uetCsCacheReadFromChip (CS only)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 1), 0, "uetCsCacheReadFromChip (CS only)")
             End If
 
             ' Check the crystal ftrim values for the write
@@ -340,7 +340,7 @@ Partial Class Test_uEnergyTest
 
             ' Write to the chip from the cache (config only)
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, 1, 1), 0, "uetCsCacheWriteToChip (CS only, for app update)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 1), 0, "uetCsCacheWriteToChip (CS only, for app update)")
             End If
 
             ' OTAU over the bootloader config section (config only)
@@ -375,12 +375,12 @@ Partial Class Test_uEnergyTest
 
             ' Write to the chip (config only)
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, 1, 1), 0, "uetCsCacheWriteToChip (CS only, for bootloader update)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheWriteToChip(uetHandle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 1), 0, "uetCsCacheWriteToChip (CS only, for bootloader update)")
             End If
 
             ' Read from the chip into the cache (config only)
             If (fStatus = 1) Then
-                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, 1, 1), 0, "uetCsCacheReadFromChip (CS only, app check)")
+                fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheReadFromChip(uetHandle, uEnergyTest.TUNER_NVM_TYPE_EEPROM, 1), 0, "uetCsCacheReadFromChip (CS only, app check)")
             End If
 
             ' Check the crystal ftrim values for the write
@@ -435,18 +435,18 @@ Partial Class Test_uEnergyTest
 
             ' OTAU at offset overflow
             If (fStatus = 1) Then
-                ' One past the section offset at 247 gives -10, while the unmatched offset &H1234
+                ' One past the section offset &H3D00 gives -10, while the unmatched offset &H1234
                 ' gives -40, so the two rejections are reported with different codes.
                 fStatus = RunTest(GetTick(), uetHandle, uEnergyTest.uetCsCacheOtauApp(uetHandle, &H0, &H3D01), -10, "uetCsCacheOtauApp (invalid offset)")
             End If
 
-            ' This runs whatever fStatus is, so the handle opened at 144 is closed even after a
+            ' This runs whatever fStatus is, so the handle opened above is closed even after a
             ' failed step.
             If (RunTest(GetTick(), uetHandle, uEnergyTest.uetClose(uetHandle), 0, "uetClose") <> 1) Then
                 fStatus = 0
             End If
 
-            ' This is only set when the open at 144 succeeds. Otherwise the function returns the
+            ' This is only set when the open above succeeds. Otherwise the function returns the
             ' Integer default 0.
             TestPlan_CsKeysOtauApp = fStatus
         End If

@@ -14,12 +14,11 @@ Partial Friend Class Test_uEnergyTest
         Dim rv As Integer = 0
         Dim devHandle As IntPtr
         Dim Result As Integer
-        Dim devError As String = Nothing
         Dim ii As Integer
         Dim writeBuff() As UShort
         Dim readBuff() As UShort
 
-        If OpenWithCloseOnFailure(ConnTarget.MASTER, devHandle, devError) <> PASS Then
+        If OpenWithCloseOnFailure(ConnTarget.MASTER, devHandle, Nothing) <> PASS Then
             Return rv
         End If
 
@@ -185,9 +184,8 @@ Partial Friend Class Test_uEnergyTest
         Dim rv As Integer = 0
         Dim devHandle As IntPtr
         Dim Result As Integer
-        Dim devError As String = Nothing
 
-        If OpenWithCloseOnFailure(ConnTarget.MASTER, devHandle, devError) <> PASS Then
+        If OpenWithCloseOnFailure(ConnTarget.MASTER, devHandle, Nothing) <> PASS Then
             Return rv
         End If
 
@@ -377,7 +375,6 @@ Partial Friend Class Test_uEnergyTest
 
     Private Function BurnFlash(ByVal file As String) As Integer
         Dim rv As Integer = 0
-        Dim Result As Integer
         ' The default SPI type is 2. An LPT SPI connection switches it to 1.
         Dim theSpiType As Integer = 2
         Dim ftStatus As Integer
@@ -405,9 +402,7 @@ Partial Friend Class Test_uEnergyTest
             TestFlash.flClose()
         End If
 
-        Result = ftStatus
-
-        If Result <> TestFlash.FTSUCCESS Then
+        If ftStatus <> TestFlash.FTSUCCESS Then
             Log("ERROR: Failure attempting to burn SPI-Flash image")
             rv = FAIL
             IncrementFailures()
@@ -421,7 +416,6 @@ Partial Friend Class Test_uEnergyTest
     End Function
 
     Private Function TestNvmCustomReadWriteSpiFlashFiles(ByVal handle As IntPtr) As Integer
-        Dim rv As Integer = 0
         Dim Result As Integer
 
         Dim writeBuff(1) As UShort
@@ -490,9 +484,7 @@ Partial Friend Class Test_uEnergyTest
         End If
 
 
-        rv = Result
-
-        Return rv
+        Return Result
 
     End Function
 
@@ -500,7 +492,6 @@ Partial Friend Class Test_uEnergyTest
     '  same file, reads the data back and checks it against the expected value,
     '  and then increments that data and writes it back to the chip for the next test
     Private Function TestNvmFileUpdate(ByVal handle As IntPtr, ByVal testFile As String, ByVal expectedTestValue As UInt16) As Integer
-        Dim rv As Integer = 0
         Dim Result As Integer
 
         ' A failed burn skips the cache load and every read and write below.
@@ -554,16 +545,12 @@ Partial Friend Class Test_uEnergyTest
             End If
         End If
 
-        rv = Result
-
-        Return rv
+        Return Result
     End Function
 
     Private Function TestPlan_NvmCustomEeprom() As Integer
         '  NVM custom read/write line depth test
-        Dim rv As Integer = TestNvmCustomReadWrite(uEnergyTest.TUNER_NVM_TYPE_EEPROM)
-
-        Return rv
+        Return TestNvmCustomReadWrite(uEnergyTest.TUNER_NVM_TYPE_EEPROM)
     End Function
 
     Private Function TestPlan_NvmCustomSpiFlash() As Integer
@@ -596,16 +583,12 @@ Partial Friend Class Test_uEnergyTest
 
     Private Function TestPlan_NvmEeprom() As Integer
         '  EEPROM R/W function test
-        Dim rv As Integer = TestNvmReadWrite(uEnergyTest.TUNER_NVM_TYPE_EEPROM)
-
-        Return rv
+        Return TestNvmReadWrite(uEnergyTest.TUNER_NVM_TYPE_EEPROM)
     End Function
 
     Private Function TestPlan_NvmSpiFlash() As Integer
         '  SPI-Flash read/write function test
-        Dim rv As Integer = TestNvmReadWrite(uEnergyTest.TUNER_NVM_TYPE_SFLASH)
-
-        Return rv
+        Return TestNvmReadWrite(uEnergyTest.TUNER_NVM_TYPE_SFLASH)
     End Function
 
     Private Function TestPlan_NvmSpiFlashAltPios() As Integer
@@ -724,20 +707,16 @@ Partial Friend Class Test_uEnergyTest
     End Function
 
     Private Function TestPlan_2DeviceParallelEepromBurn() As Integer
-        Dim rv As Integer = ParallelNvmBurn(2, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
-        Return rv
+        Return ParallelNvmBurn(2, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
     End Function
     Private Function TestPlan_4DeviceParallelEepromBurn() As Integer
-        Dim rv As Integer = ParallelNvmBurn(4, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
-        Return rv
+        Return ParallelNvmBurn(4, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
     End Function
     Private Function TestPlan_8DeviceParallelEepromBurn() As Integer
-        Dim rv As Integer = ParallelNvmBurn(8, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
-        Return rv
+        Return ParallelNvmBurn(8, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
     End Function
     Private Function TestPlan_16DeviceParallelEepromBurn() As Integer
-        Dim rv As Integer = ParallelNvmBurn(16, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
-        Return rv
+        Return ParallelNvmBurn(16, uEnergyTest.TUNER_NVM_TYPE_EEPROM)
     End Function
 
 End Class

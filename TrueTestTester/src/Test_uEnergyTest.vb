@@ -53,12 +53,12 @@ Partial Friend Class Test_uEnergyTest
     Private Function TestPlan_CsKeysEeprom() As Integer
         ' Error checking runs only after the chip round trip passes. The result is 1 only when
         ' both pass.
-        If TestPlan_CsKeysFromChip(1) <> 1 Then ' EEPROM
+        If TestPlan_CsKeysFromChip(TUNER_NVM_TYPE_EEPROM) <> 1 Then
             TestPlan_CsKeysEeprom = 0
             Exit Function
         End If
 
-        If TestPlan_CsKeysErrorChecking(1) <> 1 Then ' EEPROM
+        If TestPlan_CsKeysErrorChecking(TUNER_NVM_TYPE_EEPROM) <> 1 Then
             TestPlan_CsKeysEeprom = 0
             Exit Function
         End If
@@ -67,12 +67,12 @@ Partial Friend Class Test_uEnergyTest
     End Function
 
     Private Function TestPlan_CsKeysSpiFlash() As Integer
-        If TestPlan_CsKeysFromChip(2) <> 1 Then ' SPI Flash
+        If TestPlan_CsKeysFromChip(TUNER_NVM_TYPE_SFLASH) <> 1 Then
             TestPlan_CsKeysSpiFlash = 0
             Exit Function
         End If
 
-        If TestPlan_CsKeysErrorChecking(2) <> 1 Then ' SPI Flash
+        If TestPlan_CsKeysErrorChecking(TUNER_NVM_TYPE_SFLASH) <> 1 Then
             TestPlan_CsKeysSpiFlash = 0
             Exit Function
         End If
@@ -96,8 +96,6 @@ Partial Friend Class Test_uEnergyTest
     ''' 60, returns -2), so the UInt16 never goes below zero.
     ''' </summary>
     Private Function NudgeXtalTrimVal(ByRef xtalTrim As UInt16) As Integer
-        NudgeXtalTrimVal = 0
-
         ' If we are in range, let's add 2, otherwise subtract 2
         If xtalTrim <= 61 Then
             xtalTrim += CUShort(2)
@@ -108,20 +106,20 @@ Partial Friend Class Test_uEnergyTest
         End If
     End Function
 
-    Private Function TestPlan_CsKeysFromChip(ByVal chipType As Byte) As Integer
+    Private Function TestPlan_CsKeysFromChip(ByVal nvmType As Byte) As Integer
 
         Dim versionOfFile As UInt16
         Dim retVal As Integer = 1
         Dim hUET As IntPtr
         Dim dataArraySize As UInt16
         Dim dataArray(10) As UInt16
-        Dim xtalTrimOrig As Integer
+        Dim xtalTrimDelta As Integer
         Dim versionOfFileCsOnly As UInt16
 
         ' Only 1 (EEPROM) and 2 (SPI Flash) are accepted, matching the two callers. Anything else
         ' returns 0.
-        If (chipType <> 1) And (chipType <> 2) Then
-            Log("Invalid parameter passed to TestPlan_CsKeysFromChip (" & chipType & ")")
+        If (nvmType <> TUNER_NVM_TYPE_EEPROM) And (nvmType <> TUNER_NVM_TYPE_SFLASH) Then
+            Log("Invalid parameter passed to TestPlan_CsKeysFromChip (" & nvmType & ")")
             IncrementFailures()
             Exit Function
         End If
@@ -135,7 +133,7 @@ Partial Friend Class Test_uEnergyTest
         CleanCsCacheFiles()
 
         If retVal = 1 Then
-            retVal = RunTest(GetTick, hUET, uetCsCacheReadFromChip(hUET, chipType, 0), 0, "uetCsCacheReadFromChip")
+            retVal = RunTest(GetTick, hUET, uetCsCacheReadFromChip(hUET, nvmType, 0), 0, "uetCsCacheReadFromChip")
         End If
 
         If retVal = 1 Then
@@ -164,7 +162,7 @@ Partial Friend Class Test_uEnergyTest
         End If
 
         If retVal = 1 Then
-            xtalTrimOrig = NudgeXtalTrimVal(dataArray(0))
+            xtalTrimDelta = NudgeXtalTrimVal(dataArray(0))
 
             dataArraySize = 1
             retVal = RunTest(GetTick, hUET, uetCsCacheWriteItem(hUET, XTAL_TRIM_KEY_NAME, dataArray, dataArraySize), 0, "uetCsCacheWriteItem")
@@ -180,7 +178,7 @@ Partial Friend Class Test_uEnergyTest
             ' Let's ask the user to confirm that the output files are as expected
             Log("MANUAL CHECK REQUIRED:")
             Log("(1) The following two files should be equivalent - " & GetTestFilePath(FNAME_WRITE_KEYR_1) & " and " & GetTestFilePath(FNAME_WRITE_KEYR_2))
-            Log("(2) The following two files should differ only by one line, the 'crystal_ftrim' key should be adjusted by " & xtalTrimOrig.ToString &
+            Log("(2) The following two files should differ only by one line, the 'crystal_ftrim' key should be adjusted by " & xtalTrimDelta.ToString &
                 " in the second file - " & GetTestFilePath(FNAME_WRITE_KEYR_2) & " and " & GetTestFilePath(FNAME_WRITE_KEYR_3))
         End If
 
@@ -188,12 +186,12 @@ Partial Friend Class Test_uEnergyTest
         If retVal = 1 Then
             ' This saves the nudged trim to the chip, so the CS-only reread below starts from the
             ' changed value.
-            retVal = RunTest(GetTick, hUET, uetCsCacheWriteToChip(hUET, chipType, 0), 0, "uetCsCacheWriteToChip")
+            retVal = RunTest(GetTick, hUET, uetCsCacheWriteToChip(hUET, nvmType, 0), 0, "uetCsCacheWriteToChip")
         End If
 
         ' Read from persistent storage, but only read CS keys
         If retVal = 1 Then
-            retVal = RunTest(GetTick, hUET, uetCsCacheReadFromChip(hUET, chipType, 1), 0, "uetCsCacheReadFromChip (CS only)")
+            retVal = RunTest(GetTick, hUET, uetCsCacheReadFromChip(hUET, nvmType, 1), 0, "uetCsCacheReadFromChip (CS only)")
         End If
 
         ' Writing the CS keys to a file is expected to fail with -40 (access failure indication)
@@ -222,7 +220,7 @@ Partial Friend Class Test_uEnergyTest
             ' differ from the first one: 61 becomes 63 the first time, then 63 comes back down
             ' with -2. The first delta has already been logged by this point, so overwriting it
             ' here is harmless.
-            xtalTrimOrig = NudgeXtalTrimVal(dataArray(0))
+            xtalTrimDelta = NudgeXtalTrimVal(dataArray(0))
 
             dataArraySize = 1
             retVal = RunTest(GetTick, hUET, uetCsCacheWriteItem(hUET, XTAL_TRIM_KEY_NAME, dataArray, dataArraySize), 0, "uetCsCacheWriteItem (CS only)")
@@ -235,13 +233,13 @@ Partial Friend Class Test_uEnergyTest
         If retVal = 1 Then
             ' Let's ask the user to confirm that the output files are as expected
             Log("MANUAL CHECK REQUIRED:")
-            Log("(3) The following two files should differ only by one line, the 'crystal_ftrim' key should be adjusted by " & xtalTrimOrig.ToString &
+            Log("(3) The following two files should differ only by one line, the 'crystal_ftrim' key should be adjusted by " & xtalTrimDelta.ToString &
                 " in the second file - " & GetTestFilePath(FNAME_WRITE_KEYR_4) & " and " & GetTestFilePath(FNAME_WRITE_KEYR_5))
         End If
 
         ' Now save the CS keys to persistent storage
         If retVal = 1 Then
-            retVal = RunTest(GetTick, hUET, uetCsCacheWriteToChip(hUET, chipType, 1), 0, "uetCsCacheWriteToChip (CS only)")
+            retVal = RunTest(GetTick, hUET, uetCsCacheWriteToChip(hUET, nvmType, 1), 0, "uetCsCacheWriteToChip (CS only)")
         End If
 
         ' Close sits outside the retVal chain, so it runs even after a failed step, and a failed
@@ -261,7 +259,7 @@ Partial Friend Class Test_uEnergyTest
         Dim hUET As IntPtr
         Dim dataArraySize As UInt16
         Dim dataArray(10) As UInt16
-        Dim xtalTrimOrig As Integer
+        Dim xtalTrimDelta As Integer
 
         If OpenWithCloseOnFailure(Test.ConnTarget.CONN_J3, hUET, Nothing) <> 1 Then
             Exit Function
@@ -293,7 +291,7 @@ Partial Friend Class Test_uEnergyTest
         End If
 
         If retVal = 1 Then
-            xtalTrimOrig = NudgeXtalTrimVal(dataArray(0))
+            xtalTrimDelta = NudgeXtalTrimVal(dataArray(0))
 
             dataArraySize = 1
             retVal = RunTest(GetTick, hUET, uetCsCacheWriteItem(hUET, XTAL_TRIM_KEY_NAME, dataArray, dataArraySize), 0, "uetCsCacheWriteItem")
@@ -335,7 +333,7 @@ Partial Friend Class Test_uEnergyTest
             ' Prints the offsets as six hex digits, @00001F and @00003E.
             Log(String.Format("    ii)  @{0:X6} .... [for .XUV] or @{1:X6} .... [for .IMG]; [The newer file will be adjusted by {2} vs. the older file]",
                 31UI, 62L,
-                xtalTrimOrig.ToString))
+                xtalTrimDelta.ToString))
         End If
 
         If RunTest(GetTick, hUET, uetClose(hUET), 0, "uetClose") <> 1 Then
@@ -354,7 +352,7 @@ Partial Friend Class Test_uEnergyTest
         Dim hUET As IntPtr
         Dim dataArraySize As UInt16
         Dim dataArray(10) As UInt16
-        Dim xtalTrimOrig As Integer
+        Dim xtalTrimDelta As Integer
 
         If OpenWithCloseOnFailure(Test.ConnTarget.CONN_J3, hUET, Nothing) <> 1 Then
             Exit Function
@@ -377,7 +375,7 @@ Partial Friend Class Test_uEnergyTest
         End If
 
         If retVal = 1 Then
-            xtalTrimOrig = NudgeXtalTrimVal(dataArray(0))
+            xtalTrimDelta = NudgeXtalTrimVal(dataArray(0))
             dataArraySize = 1
             retVal = RunTest(GetTick, hUET, uetCsCacheWriteItem(hUET, XTAL_TRIM_KEY_NAME, dataArray, dataArraySize), 0, "uetCsCacheWriteItem")
         End If
@@ -390,7 +388,7 @@ Partial Friend Class Test_uEnergyTest
         If retVal = 1 Then
             ' Let's ask the user to confirm that the output file contains only a one value change
             Log("MANUAL CHECK REQUIRED:")
-            Log("(1) The following two files should differ only by one line, the 'crystal_ftrim' key should be adjusted by " & xtalTrimOrig.ToString &
+            Log("(1) The following two files should differ only by one line, the 'crystal_ftrim' key should be adjusted by " & xtalTrimDelta.ToString &
                 " in the second file - " & GetTestFilePath(FNAME_READ_KEYR_2) & " and " & GetTestFilePath(FNAME_WRITE_KEYR_2))
         End If
 
